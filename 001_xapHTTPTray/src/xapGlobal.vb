@@ -84,6 +84,7 @@ Module xapGlobal
       LastIniSave(0) = False
       LastIniObject(0) = New IniTool
       LastIniUbound = 0
+      sHead1 = "xap-header" & Chr(10) & "{" & Chr(10) & "v=12" & Chr(10) & "hop=1" & Chr(10) & "uid="
     Catch ex As Exception
       hsWritelogEx(xapAppModule.PLUGIN_NAME, "App_Initialize", ex.Message)
     End Try
@@ -141,6 +142,15 @@ Module xapGlobal
     Catch ex As Exception
       hsWritelogFileEx(xapAppModule.PLUGIN_NAME, "SendXap  " & sData, ex.Message)
     End Try
+  End Sub
+
+  ''' <summary>
+  ''' Parses a received xAP text and hands it to the plug-in's xAPMessage.
+  ''' </summary>
+  Public Sub ReadMessage(ByVal sMessage As String)
+    Dim oMessage As New XapMessage
+    oMessage.FromXap(sMessage)
+    oCallback.xAPMessage(oMessage)
   End Sub
 
   Public Sub hsWritelog(ByVal s1 As String, ByVal s2 As String)

@@ -83,13 +83,13 @@ Public Class tsoNet
 
 			'CONVERT FROM ASCII TO UNICODE IN VB
 			numBytesToRead = b.Length
-			If Common.DebugLog Then Common.hsWritelogEx (PLUGIN_DEBUG, "ReadAll " & sFile & " ,Length=" & CStr(numBytesToRead) & ", FileLength=" & CStr(oFileStream.Length), "")
+			If DebugLog Then hsWritelogEx (PLUGIN_DEBUG, "ReadAll " & sFile & " ,Length=" & CStr(numBytesToRead) & ", FileLength=" & CStr(oFileStream.Length), "")
 			Dim oEnc As New System.Text.ASCIIEncoding ()
 			s = oEnc.GetString (b)
 			oTmpStream.Close ()
 			oTmpStream = Nothing
 		Catch ex As FileNotFoundException
-			Common.hsWritelogEx(PLUGIN_NAME, "tsoNet ReadAll " & ex.Message, "")
+			hsWritelogEx(PLUGIN_NAME, "tsoNet ReadAll " & ex.Message, "")
 		End Try
 
 		Return s

@@ -1,4 +1,4 @@
-Class FastString
+Public Class FastString
     Dim oString As New System.Text.StringBuilder
     Private Sub Class_Initialize_Renamed()
     End Sub
