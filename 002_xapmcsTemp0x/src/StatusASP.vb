@@ -200,7 +200,12 @@ Module StatusASP
 1010: sList = "TABLEROWEVEN"
       ' and sort it.
       oDataView = New DataView(oRS)
-1250: oDataView.Sort = Trim(sSort & " " & sDirection)
+      Try
+1250:   oDataView.Sort = Trim(sSort & " " & sDirection)
+      Catch exSort As Exception
+        ' a sort key with no column of its own sorts nothing but keeps the rows
+        oDataView.Sort = ("")
+      End Try
 
       ' Now filter by show rejected
 1260: If gShowRejected = False Then
@@ -210,10 +215,6 @@ Module StatusASP
 1300: End If
       oDataView.RowFilter = sAccept
 
-      ' if filter failed, sort but retain row contents
-2370: If Err.Number <> 0 Then
-        oDataView.Sort = ("")
-2390: End If
 
       Try
 1330:   sList = "TABLEROWEVEN"
@@ -750,6 +751,9 @@ Module StatusASP
 
       Dim i As Short
 20:   ClientRequest = True
+600:  sX = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & _
+          oRequest.Form("Serial") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Poll") & _
+          oRequest.Form("Changed") & oRequest.Form("Control")
 
       ' Ignore the command line since if it existed, it is in this request
 
@@ -821,9 +825,7 @@ Module StatusASP
 
 1660:   xAPGlobal.BSCQuery(">:>")
 
-600:    sX = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & _
-          oRequest.Form("Serial") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Poll") & _
-          oRequest.Form("Changed") & oRequest.Form("Control")
+      ElseIf sX <> "" Then
 610:    If sX <> "" Then
 
 620:      If sX = "A" Or sX = "R" Then
