@@ -36,7 +36,9 @@ Public Class xAP2
             iPort = XAP_PORT
             If gPort3639 <> 0 Then iPort = gPort3639
             Try
-                oSocket = New UdpClient(New IPEndPoint(oInterface, iPort))
+                oSocket = New UdpClient
+                oSocket.ExclusiveAddressUse = True
+                oSocket.Client.Bind(New IPEndPoint(oInterface, iPort))
             Catch ex As SocketException
                 ' A hub holds the port: listen on a free one and announce it in the heartbeat.
                 oSocket = New UdpClient(New IPEndPoint(oInterface, 0))

@@ -1695,7 +1695,7 @@ Module CommPort
 10:     Try
 20:         If Len(AbsoluteCount) > 2 Then
 30:             v2 = sensorCode & gSensorTypeSuffix(4)
-40:             If GetCalibration(v2, 6) Then
+40:             If GetCalibration(v2, 4) Then
 50:                 AbsoluteCount = Calibrate(v2, AbsoluteCount, 4)
 60:             End If
 70:             ComputeRainCount(AbsoluteCount, SensorDictionary(v2), SampleInterval, sTemp05CommPort)

@@ -201,7 +201,7 @@ Module Common
                         Case DEVICES_CAL_GROUP : .Calibration(0) = Val(sValue)
                         Case DEVICES_INDEX_GROUP : .UIDindex = Val(sValue)
                         Case DEVICES_OUTPUT_GROUP : .OutputIndex = Val(sValue)
-                        Case DEVICES_IGNORE_GROUP : .Ignore(0) = Val(sValue)
+                        Case DEVICES_IGNORE_GROUP : .Ignore(0) = Val(sValue) : .Ignore(1) = Val(sValue)
                         Case DEVICES_REVERSE_GROUP : .ReversePolarity(0) = ToBoolean(sValue)
                         Case DEVICES_VALUE_GROUP : .Value(0) = sValue
                         Case DEVICES_LASTCHANGE_GROUP : If IsDate(sValue) Then .LastChange(0) = CDate(sValue)

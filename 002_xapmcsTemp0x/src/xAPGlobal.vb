@@ -167,6 +167,8 @@ Module xAPGlobal
 				iType = 11
 			End If
 			sReading = oSensor.Value(iChannel)
+			' A discrete's State follows its value, so a switch that reads 1 is published as ON.
+			oSensor.isOn(iChannel) = (sReading = "1")
 			Dim sRef As String = ""
 			If sSensorKey.Length > 17 Then
 				sRef = "." & sSensorKey.Substring(17).ToString
