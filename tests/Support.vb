@@ -136,10 +136,12 @@ Public Class ProgramFixture
     ' The sensors the user has accepted (A on the status page) before this start.
     Public Shared ReadOnly Accepted() As String = {"000000000000A110", "000000000000A110I", "000000000000B126H", "000000000000C120D", _
         "000000000000D11DS", "000000000000D11DG", "000000000000E11DR", "000000000000F126B", "000000000000F126T", "000000000000A226V", _
-        "000000000000A312I", "000000000000A429O0", "000000000000A429O1", "000000000000A429O2", "000000000000A429O3", "0000000000000B10"}
+        "000000000000A312I", "00000000000XA110", "000000000000A429O0", "000000000000A429O1", "000000000000A429O2", "000000000000A429O3", "0000000000000B10"}
     Public Hub As FakeHub
     Public Device As FakeDevice
     Private StartError As String = ""
+    ' The program's form, as the library holds it.
+    Public Form As Object
 
     Public Sub New()
         ' Without it the program's "\Config" paths are not this folder's, and its xAP would not reach 127.0.0.1.
@@ -155,7 +157,9 @@ Public Class ProgramFixture
         File.WriteAllText(Path.Combine(Folder, "Config", "xapmcsTemp0x.ini"), "[Temp0x]" & vbCrLf & "HTTPPort=""" & HTTP_PORT & """" & vbCrLf & _
                           "temp05commport=""127.0.0.1:" & Device.Port & """" & vbCrLf & "t05sampleinterval=""1""" & vbCrLf & "RelayCommandDelay=""300""" & vbCrLf & _
                           "[Devices_Ignore]" & vbCrLf & String.Join("=0" & vbCrLf, Accepted) & "=0" & vbCrLf & _
-                          "[Devices_Cal]" & vbCrLf & "000000000000A110=1.5" & vbCrLf & "000000000000A110I=70" & vbCrLf)
+                          "[Devices_Cal]" & vbCrLf & "000000000000A110=1.5" & vbCrLf & "000000000000A110I=70" & vbCrLf & _
+                          "[Devices_Output]" & vbCrLf & "000000000000A429O0=1" & vbCrLf & "[Devices_Index]" & vbCrLf & "000000000000A429O0=10" & vbCrLf)
+
         Dim t As New Thread(Sub()
                                 Try
                                     xapmcsTemp0x.xapTemp0xForm.Main()
@@ -169,6 +173,7 @@ Public Class ProgramFixture
         If Not WaitFor(Function() Device.Client IsNot Nothing AndAlso Hub.ProgramPort <> 0 AndAlso xapmcsTemp0x.Common.gInitialStateLoaded, 60) Then
             Throw New Exception("the program did not start " & StartError)
         End If
+        Form = xapHTTPTray.Headers.oCallback
     End Sub
 
     Public ReadOnly Property Url() As String
@@ -185,3 +190,41 @@ End Class
 Public Class ProgramCollection
     Implements ICollectionFixture(Of ProgramFixture)
 End Class
+
+Public Module Browser
+    ''' <summary>
+    ''' The fields of a page's form as a browser would post them, with sChanges (name=value&amp;...)
+    ''' put in or over them.
+    ''' </summary>
+    Public Function FormBody(ByVal sPage As String, ByVal sChanges As String) As String
+        Dim oFields As New List(Of KeyValuePair(Of String, String))
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(sPage, "<input([^>]*)>|<select[^>]*name='([^']*)'.*?<option selected='[^']*'>([^<]*)<", Text.RegularExpressions.RegexOptions.Singleline)
+            If m.Groups(2).Success Then
+                oFields.Add(New KeyValuePair(Of String, String)(m.Groups(2).Value, m.Groups(3).Value))
+                Continue For
+            End If
+            Dim sAttributes As String = m.Groups(1).Value
+            Dim a As New Dictionary(Of String, String)
+            For Each mA As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(sAttributes, "(\w+)='([^']*)'")
+                a(mA.Groups(1).Value.ToLower) = WebUtility.HtmlDecode(mA.Groups(2).Value)
+            Next
+            If Not a.ContainsKey("name") OrElse {"submit", "button"}.Contains(a("type").ToLower) Then Continue For
+            If {"checkbox", "radio"}.Contains(a("type")) AndAlso Not sAttributes.Contains(" checked") Then Continue For
+            oFields.Add(New KeyValuePair(Of String, String)(a("name"), If(a.ContainsKey("value"), a("value"), "")))
+        Next
+        For Each sChange As String In sChanges.Split("&"c)
+            Dim aChange() As String = sChange.Split("="c)
+            oFields.RemoveAll(Function(f) f.Key = aChange(0))
+            If aChange(1) <> "" Then oFields.Add(New KeyValuePair(Of String, String)(aChange(0), aChange(1)))
+        Next
+        Return String.Join("&", oFields.Select(Function(f) Uri.EscapeDataString(f.Key) & "=" & Uri.EscapeDataString(f.Value)))
+    End Function
+
+    ''' <summary>
+    ''' The row number the status page gives the sensor with this serial and type name.
+    ''' </summary>
+    Public Function RowOf(ByVal sPage As String, ByVal sSerial As String) As String
+        Dim m = Text.RegularExpressions.Regex.Match(sPage, ">" & sSerial & "</td><td[^>]*><input type='text' name='Name(\d+)'")
+        Return m.Groups(1).Value
+    End Function
+End Module

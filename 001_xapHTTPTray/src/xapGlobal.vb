@@ -154,7 +154,7 @@ Module xapGlobal
   End Sub
 
   Public Sub hsWritelog(ByVal s1 As String, ByVal s2 As String)
-    hsWritelogFileEx(s1, s2, "")
+    hsWritelogEx(s1, s2, "")
   End Sub
 
   Public Sub hsWritelogEx(ByRef s1 As String, ByRef s2 As String, ByVal s3 As String)
