@@ -221,10 +221,10 @@ Public Module Browser
     End Function
 
     ''' <summary>
-    ''' The row number the status page gives the sensor with this serial and type name.
+    ''' The row number the status page gives the sensor with this key (its Serial column).
     ''' </summary>
-    Public Function RowOf(ByVal sPage As String, ByVal sSerial As String) As String
-        Dim m = Text.RegularExpressions.Regex.Match(sPage, ">" & sSerial & "</td><td[^>]*><input type='text' name='Name(\d+)'")
+    Public Function RowOf(ByVal sPage As String, ByVal sKey As String) As String
+        Dim m = Text.RegularExpressions.Regex.Match(sPage, ">" & sKey & "</td><td[^>]*><input type='text' name='Name(\d+)'")
         Return m.Groups(1).Value
     End Function
 End Module

@@ -59,7 +59,7 @@ Public Class Request
     End Sub
 
     Private Function Decode(ByVal s As String) As String
-        Return Uri.UnescapeDataString(Replace(s, "+", " "))
+        Return Uri.UnescapeDataString(s.Replace("+", " "))
     End Function
 
     ''' <summary>

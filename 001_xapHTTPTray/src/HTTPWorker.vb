@@ -167,10 +167,10 @@ Public Class HttpWorker
             End If
         End If
 
-        ' The trailing backslash stops a sibling such as "HTMLX" from passing the prefix test. For
+        ' The trailing separator stops a sibling such as "HTMLX" from passing the prefix test. For
         ' example, with base "D:\HS\HTML\", the input "\..\x.txt" resolves to "D:\HS\x.txt" and
-        ' the function returns empty.
-        Dim sBase As String = IO.Path.GetFullPath(gHomeseerPath & "\HTML").TrimEnd("\"c) & "\"
+        ' the function returns empty. GetFullPath gives the platform's separator.
+        Dim sBase As String = IO.Path.GetFullPath(gHomeseerPath & "\HTML").TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         Dim sFull As String = IO.Path.GetFullPath(sPath)
         If Not sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) Then
             Return String.Empty
