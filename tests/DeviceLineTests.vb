@@ -134,4 +134,59 @@ Public Class DeviceLineTests
         Assert.True(Common.SensorDictionary("000000000000A429O3").isOn(0))
         Assert.True(WaitFor(Function() P.Hub.Messages("000000000000A429.Relay.1").Any(Function(s) s.Contains("output.state"))))
     End Sub
+
+    <Fact>
+    Public Sub QueueSendsInOrderWithItsDelaysAndResendsAnUnansweredRelayCommand()
+        Dim oTimes As New List(Of KeyValuePair(Of String, Date))
+        Dim fArrival As Func(Of String, Date) = Function(sPart)
+                                                     WaitFor(Function() P.Device.Received.Contains(sPart))
+                                                     Return Now
+                                                 End Function
+        P.Device.Clear()
+        CommPort.TemperatureSend("AAA" & Chr(0) & "BBB" & Chr(2) & Chr(0) & "CCC" & Chr(0))
+        Dim dB As Date = fArrival("AAABBB")
+        Dim dC As Date = fArrival("CCC")
+        Assert.Equal("AAABBBCCC", P.Device.Received)
+        Assert.InRange((dC - dB).TotalMilliseconds, 1300, 4000)
+        ' A relay command sent while the device is busy with a scan, and not answered, goes again once.
+        P.Device.Send("Reading Sensors...")
+        Threading.Thread.Sleep(2500)
+        P.Device.Clear()
+        CommPort.TemperatureSend("RLY03" & Chr(1) & Chr(0) & " ON" & Chr(0))
+        fArrival("RLY03")
+        P.Device.Send("Temp #01 [00000000000XA110] = 61.0F")
+        Assert.True(WaitFor(Function() P.Device.Received = "RLY03 ONRLY03 ON", 15), P.Device.Received)
+        P.Device.Send("Relay #01 [000000000000A429] = on,off,on,off")
+        Assert.True(WaitFor(Function() Not Common.gTemp05AckNeeded))
+        Threading.Thread.Sleep(3000)
+        Assert.Equal("RLY03 ONRLY03 ON", P.Device.Received)
+    End Sub
+
+    <Fact>
+    Public Sub QuietLineGetsTheWatchdogThenIsReopenedAndSilentSensorsGoOff()
+        P.Device.Send("Reading Sensors...", "Temp #01 [00000000000XA110] = 62.0F", "Reading Sensors...", "Reading Sensors...")
+        ' Not seen in the last scan: dropped at this one, and published as off.
+        Assert.True(WaitFor(Function() Not Common.SensorDictionary("00000000000XA110").isOn(0)))
+        Assert.True(WaitFor(Function() P.Hub.Messages("00000000000XA110.Temperature").Last.Contains("State=OFF")))
+        P.Device.Clear()
+        Common.WDTString = "W"
+        CommPort.Timer1.Interval = 200
+        Try
+            Assert.True(WaitFor(Function() P.Device.Received.Contains("W")), P.Device.Received)
+        Finally
+            CommPort.Timer1.Interval = 60000
+            Common.WDTString = ""
+        End Try
+        Dim oOldClient As Net.Sockets.TcpClient = P.Device.Client
+        P.Device.Send("Temp #01 [00000000000XA110] = 62.5F")
+        Assert.True(WaitFor(Function() Common.SensorDictionary("00000000000XA110").Present))
+        Common.dTimeLastDataReceived = Now.AddMinutes(-10)
+        CommPort.ConnectionMonitorTimer.Interval = 300
+        Try
+            Assert.True(WaitFor(Function() P.Device.Client IsNot oOldClient AndAlso Common.Temp05CommPortOpened))
+            Assert.False(Common.SensorDictionary("00000000000XA110").Present)
+        Finally
+            CommPort.ConnectionMonitorTimer.Interval = 60000
+        End Try
+    End Sub
 End Class

@@ -343,7 +343,7 @@ Public Class Application
             For iIndex = 0 To LastIniUbound
                 If LastIniFile(iIndex) = sTempFile Then
 
-                    Dim dModifiedTime As DateTime = FileDateTime(sFilePlusPath)
+                    Dim dModifiedTime As DateTime = If(System.IO.File.Exists(sFilePlusPath), FileDateTime(sFilePlusPath), LastIniDate(iIndex))
                     ' A file changed on disk since it was cached is reloaded, and the new time is
                     ' recorded.
                     If dModifiedTime > LastIniDate(iIndex) Then

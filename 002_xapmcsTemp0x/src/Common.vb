@@ -251,6 +251,8 @@ Module Common
     ''' </summary>
     Public Function ShellExecute(ByVal hwnd As Integer, ByVal sOperation As String, ByVal sFile As String, ByVal sParameters As String, ByVal sDirectory As String, ByVal nShowCmd As Integer) As Integer
         Try
+            ' Mono reads the parameters as a shell would, where "\" escapes the next character.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then sParameters = Replace(sParameters, "\", "\\")
             Dim oStart As New ProcessStartInfo(sFile, sParameters)
             oStart.UseShellExecute = False
             Process.Start(oStart)
