@@ -40,7 +40,7 @@ def onoff(bits):
 class Sensor:
     def __init__(self, kind, serial, num):
         self.kind, self.serial, self.num = kind, serial, num
-        self.temp, self.dirn, self.rain, self.switch = 70.0, 0, 0.0, False
+        self.temp, self.dirn, self.rain, self.switch = 70.0, 0, 12.0, False  # the hub ignores counts below 100 (1.00in)
         self.bits = [False] * OUTPUTS.get(kind, 4)
 
     def line(self):

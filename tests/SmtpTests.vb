@@ -53,7 +53,9 @@ Public Class SmtpTests
 
     <Fact>
     Public Sub MailsOnOneConnectionAreAnsweredAndLogged()
-        If xapHTTPTray.Headers.oSMTPServer Is Nothing Then Common.hs.Startup(New SmtpHost(P.Form))
+        ' Started from the program's own thread, as a host starts it, so its tray stays on that thread.
+        Dim oForm As Windows.Forms.Control = P.Form
+        If xapHTTPTray.Headers.oSMTPServer Is Nothing Then oForm.Invoke(Sub() Common.hs.Startup(New SmtpHost(P.Form)))
         Dim a As New Session
         Assert.StartsWith("220 ", a.Reader.ReadLine)
         Assert.StartsWith("250 ", a.Say("EHLO tester"))

@@ -29,6 +29,9 @@ Public Class Application
             PLUGIN_NAME = CStr(oCallback.GetProperty("PluginName"))
             PLUGIN_DEBUG = PLUGIN_NAME & "_Debug"
 
+            ' Setup folder locations etc, before the log and the ini files are used
+            If gHomeseerPath Is Nothing Then InitXap()
+
             ' Val gives 0 for missing or non-numeric text, so debug logging is then off.
             DebugLog = CInt(Val(oCallback.GetProperty("Debug"))) <> 0
 
@@ -73,9 +76,6 @@ Public Class Application
             ' a "." at position 3 (e.g. "ABC.12") the whole UID becomes "FF.0000:0000".
             If InStr(aXapUID(0), ".") <> 3 Then gXapUID = "FF.0000:0000"
             gPort3639 = Val(oCallback.GetProperty("port3639"))
-
-            ' Setup folder locations etc
-            If gHomeseerPath Is Nothing Then InitXap()
 
             oTray = New TraySetup
             oTray.Tray_Load()

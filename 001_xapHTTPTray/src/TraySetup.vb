@@ -5,16 +5,18 @@ Imports System.Threading
 ''' The tray icon: the host's "trayicon" pair (idle, active) and a menu of its "traylist".
 ''' Entry i calls the host's TraySelection(i + 1); a double-click on the icon calls
 ''' TraySelection(0). Changes asked for from other threads are posted to the thread that loaded
-''' the tray.
+''' the tray when that thread runs the forms' message loop.
 ''' </summary>
 Public Class TraySetup
     Friend WithEvents oNotifyIcon As NotifyIcon
     Friend oMenu As ContextMenu
     Private aIcons() As Object
     Private oContext As SynchronizationContext
+    Private iThread As Integer
 
     Public Sub Tray_Load()
         oContext = SynchronizationContext.Current
+        iThread = Thread.CurrentThread.ManagedThreadId
         aIcons = oCallback.GetProperty("trayicon")
         oMenu = New ContextMenu
         Dim aList() As String = oCallback.GetProperty("traylist")
@@ -51,7 +53,7 @@ Public Class TraySetup
     End Sub
 
     Private Sub SetIcon(ByVal iIcon As Integer, ByVal sText As String, ByVal bVisible As Boolean)
-        If oContext Is Nothing Then
+        If Not TypeOf oContext Is WindowsFormsSynchronizationContext OrElse iThread = Thread.CurrentThread.ManagedThreadId Then
             ShowIcon(New Object() {iIcon, sText, bVisible})
         Else
             oContext.Post(AddressOf ShowIcon, New Object() {iIcon, sText, bVisible})
