@@ -15,7 +15,7 @@ Public Class TrayHostTests
     Const HTTP_PORT As String = "18016"
     Private ReadOnly sFolder As String = Path.Combine(Path.GetTempPath, "xaprun" & Now.Ticks)
     Private ReadOnly oDevice As New FakeDevice
-    Private ReadOnly sDisplay As String = ":" & (150 + Process.GetCurrentProcess.Id Mod 100)
+    Private ReadOnly sDisplay As String = ":" & Enumerable.Range(150, 100).First(Function(n) Not File.Exists("/tmp/.X" & n & "-lock"))
 
     Private Function Run(ByVal sFile As String, ByVal sArgs As String, Optional ByVal bWait As Boolean = True) As Process
         Dim oStart As New ProcessStartInfo(sFile, sArgs) With {.UseShellExecute = False, .WorkingDirectory = sFolder, .RedirectStandardOutput = bWait}
@@ -100,8 +100,7 @@ Public Class TrayHostTests
             Assert.Contains("name='wdtstring' value='Z'", sPage)
         Finally
             If oProgram IsNot Nothing AndAlso Not oProgram.HasExited Then oProgram.Kill()
-            oTrayer.Kill()
-            oX.Kill()
+            Run("kill", oTrayer.Id & " " & oX.Id)
         End Try
     End Sub
 End Class
