@@ -62,7 +62,7 @@ Public Class TrayHostTests
         File.WriteAllText(Path.Combine(sFolder, "Config", "xapmcsTemp0x.ini"), "[Temp0x]" & vbCrLf & "HTTPPort=""" & HTTP_PORT & """" & vbCrLf & _
                           "temp05commport=""127.0.0.1:" & oDevice.Port & """" & vbCrLf & "t05sampleinterval=""1""" & vbCrLf)
         Dim oX As Process = Run("Xvfb", sDisplay & " -screen 0 800x600x24 -nolisten tcp", False)
-        Thread.Sleep(1500)
+        Assert.True(WaitFor(Function() File.Exists("/tmp/.X11-unix/X" & sDisplay.Substring(1))), "display")
         Dim oTrayer As Process = Run("trayer", "--edge top --align left --widthtype pixel --width 200 --heighttype pixel --height 30 --SetDockType false --transparent false", False)
         Dim oProgram As Process = Nothing
         Try
