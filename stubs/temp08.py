@@ -1,10 +1,10 @@
 #!/usr/bin/env python3
-"""Stand-in for a Temp08 1-Wire hub (reached over serial or a TCP serial server).
+"""Stand-in for a Temp08 1-Wire hub, a device reached through a TCP serial server.
 
-Serves made-up sensor scans on a TCP port (and optionally a pty) and answers
-the hub's text commands (RLY/LED/DIS/VER/INP/TMP...).  Test use only.
+Serves made-up sensor scans on a TCP port of 127.0.0.1 and answers the hub's
+text commands (RLY/LED/DIS/VER/INP/TMP...).
 """
-import argparse, fcntl, os, random, re, select, signal, socket, struct, sys, termios, threading, time, tty
+import argparse, random, re, select, signal, socket, sys, threading, time
 
 # kind: (family code, scan label, DIS chip/status/kind fields)
 KIND = {"Temp": ("10", "Temp", "DS18S20 OK"),
@@ -232,22 +232,6 @@ def tcp_server(dev, ls, interval):
             Conn(dev, "tcp %s:%d" % addr, s.sendall, interval).serve(read)
 
 
-def serial_server(dev, master, slave, interval):
-    last = [0.0]
-
-    def write(b):   # output left unread for over 1 s means nobody has the port open: drop it
-        queued = struct.unpack("i", fcntl.ioctl(slave, termios.FIONREAD, b"\0\0\0\0"))[0]
-        if queued and time.time() - last[0] > 1.0:
-            termios.tcflush(slave, termios.TCIFLUSH)
-        last[0] = time.time()
-        os.write(master, b)
-
-    def read(t):
-        return os.read(master, 4096) if select.select([master], [], [], t)[0] else None
-    while True:
-        Conn(dev, "serial", write, interval).serve(read)
-
-
 def load_config(path):
     spec = []
     for line in open(path):
@@ -265,7 +249,6 @@ def main():
     global LOGFILE
     ap = argparse.ArgumentParser(description="Temp08 1-Wire hub stand-in")
     ap.add_argument("--port", type=int, default=2000)
-    ap.add_argument("--serial")
     ap.add_argument("--interval", type=float, default=5.0)
     ap.add_argument("--config")
     ap.add_argument("--log")
@@ -283,20 +266,8 @@ def main():
     ls.listen(1)
     log("listening on 127.0.0.1:%d, %d sensors" % (a.port, len(dev.sensors)))
     threading.Thread(target=tcp_server, args=(dev, ls, a.interval), daemon=True).start()
-    if a.serial:
-        master, slave = os.openpty()    # slave stays open so the pty survives clients
-        tty.setraw(slave)
-        if os.path.islink(a.serial):
-            os.unlink(a.serial)
-        elif os.path.exists(a.serial):
-            sys.exit("%s exists and is not a symlink" % a.serial)
-        os.symlink(os.ttyname(slave), a.serial)
-        log("serial on %s -> %s" % (a.serial, os.ttyname(slave)))
-        threading.Thread(target=serial_server, args=(dev, master, slave, a.interval), daemon=True).start()
     while not done.wait(0.5):
         pass
-    if a.serial and os.path.islink(a.serial) and os.readlink(a.serial).startswith("/dev/pts/"):
-        os.unlink(a.serial)
     log("exiting")
 
 
