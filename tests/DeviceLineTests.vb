@@ -24,6 +24,7 @@ Public Class DeviceLineTests
         P.Device.Send("Temp #01 [000000000000A110] = 72.5F")
         Assert.Equal("74", Settle("000000000000A110", "74"))
         Assert.True(WaitFor(Function() P.Hub.Messages("000000000000A110.Temperature").Any(Function(s) s.Contains("class=xAPBSC.event") And s.Contains("Text=74"))))
+        Assert.Matches("uid=FF\.0007:[0-9A-F]{4}\n", P.Hub.Messages("000000000000A110.Temperature")(0))
         Assert.Equal("0", Value("000000000000A110I"))
         P.Device.Send("Temp #01 [000000000000A110] = 80.0F")
         Assert.Equal("1", Settle("000000000000A110I", "1"))

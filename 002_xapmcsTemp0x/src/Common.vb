@@ -162,6 +162,7 @@ Module Common
                 Case "slowweight" : SlowWeight = Val(sValue)
                 Case "fastweight" : FastWeight = Val(sValue)
                 Case "displaykey" : gDisplayKey = ToBoolean(sValue)
+                Case "uid" : gXapUID = sValue
                 Case "httpport" : gHTTPPort = sValue
             End Select
         Next
