@@ -75,7 +75,10 @@ Public Class HttpTests
     <Fact>
     Public Sub CommPageShowsTheLineAndSendsCommands()
         P.Device.Send("Temp #01 [00000000000XA110] = 63.0F")
+        IO.Directory.CreateDirectory(IO.Path.Combine(ProgramFixture.Folder, "HTML", "xapmcsTemp0x"))
+        IO.File.WriteAllText(IO.Path.Combine(ProgramFixture.Folder, "HTML", "xapmcsTemp0x", "Links.htm"), "<a href='/x'>My link</a>")
         Dim sPage As String = HttpGet(P.Url & "/comm")
+        Assert.Contains("<a href='/x'>My link</a>", sPage)
         Assert.Contains("Temp #01 [00000000000XA110] = 63.0F", sPage)
         Assert.Contains("VER: Display Temp05 firmware version", sPage)
         P.Device.Clear()
