@@ -24,16 +24,19 @@ Public Class HttpTests
 
     <Fact>
     Public Sub SaveStoresSettingsAndSensorsAndReloadsThem()
-        P.Device.Send("Switch #01 [000000000000A312] = off")
+        P.Device.Send("Switch #01 [000000000000A312] = off", "Temp #02 [00000000000EE010] = 60.0F")
+        Assert.True(WaitFor(Function() Common.SensorDictionary.ContainsKey("00000000000EE010")))
         Dim sPage As String = HttpGet(P.Url & "/stat")
         Dim sRow As String = RowOf(sPage, "000000000000A312I")
-        HttpPost(P.Url & "/stat", FormBody(sPage, "Save=Save&wdtstring=QZ&metricbaro=1&Name" & sRow & "=Back Door&Cal" & sRow & "=2.5&Reverse" & sRow & "=1"))
+        ' A changed type is posted as its option's number, an unchanged one as its name.
+        HttpPost(P.Url & "/stat", FormBody(sPage, "Save=Save&wdtstring=QZ&metricbaro=1&Name" & sRow & "=Back Door&Cal" & sRow & "=2.5&Reverse" & sRow & "=1&Type" & RowOf(sPage, "00000000000EE010") & "=20"))
         Assert.Equal("""QZ""", Common.hs.GetIniSetting("Temp0x", "wdtstring", "", "xapmcsTemp0x.ini"))
         Assert.Equal("QZ", Common.WDTString)
         Assert.True(Common.MetricBaro)
         Dim sIni As String = IO.File.ReadAllText(IO.Path.Combine(ProgramFixture.Folder, "Config", "xapmcsTemp0x.ini"))
         Assert.Contains("000000000000A312I=Back_Door", sIni)
         Assert.Contains("000000000000A312I=2.5", sIni)
+        Assert.Contains(vbCrLf & "00000000000EE010V=", sIni)
         Dim oSwitch As Sensor = Common.SensorDictionary("000000000000A312I")
         Assert.Equal("Back_Door", oSwitch.Name(0))
         Assert.Equal(2.5!, oSwitch.Calibration(0))

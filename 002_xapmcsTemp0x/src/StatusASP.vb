@@ -670,7 +670,7 @@ Module StatusASP
     Dim i As Short
     TypeCodeFromName = ""
     For i = 0 To UBound(DeviceTypeName)
-      If DeviceTypeName(i) = sName Then
+      If DeviceTypeName(i) = sName Or CStr(i) = sName Then
         TypeCodeFromName = gSensorTypeSuffix(i)
         Exit For
       End If
