@@ -60,7 +60,7 @@ Public Class TrayHostTests
         Next
         File.WriteAllText(Path.Combine(sFolder, "Config", "branelorXap.ini"), "[Interface]" & vbCrLf & "InterfaceAddress=127.0.0.1" & vbCrLf & "BroadcastAddress=127.0.0.1" & vbCrLf)
         File.WriteAllText(Path.Combine(sFolder, "Config", "xapmcsTemp0x.ini"), "[Temp0x]" & vbCrLf & "HTTPPort=""" & HTTP_PORT & """" & vbCrLf & _
-                          "temp05commport=""127.0.0.1:" & oDevice.Port & """" & vbCrLf & "t05sampleinterval=""1""" & vbCrLf)
+                          "temp05commport=""127.0.0.1:" & oDevice.Port & """" & vbCrLf)
         Dim oX As Process = Run("Xvfb", sDisplay & " -screen 0 800x600x24 -nolisten tcp", False)
         Assert.True(WaitFor(Function() File.Exists("/tmp/.X11-unix/X" & sDisplay.Substring(1))), "display")
         Dim oTrayer As Process = Run("trayer", "--edge top --align left --widthtype pixel --width 200 --heighttype pixel --height 30 --SetDockType false --transparent false", False)
@@ -69,6 +69,9 @@ Public Class TrayHostTests
             Thread.Sleep(1500)
             oProgram = StartProgram()
             Assert.True(WaitFor(Function() oDevice.Client IsNot Nothing), "line")
+            ' With no sample interval set, a command still goes out before the device's first scan.
+            HttpPost("http://127.0.0.1:" & HTTP_PORT & "/comm", "temp05cmd=VER&sendcmd=Send+Command")
+            Assert.True(WaitFor(Function() oDevice.Received.Contains("VER" & vbCrLf)), "command")
             oDevice.Send("Reading Sensors...", "Temp #01 [0000000000E2E010] = 70.0F", "Reading Sensors...")
             Dim sUrl As String = "http://127.0.0.1:" & HTTP_PORT & "/stat"
             Assert.True(WaitFor(Function() HttpGet(sUrl).Contains("0000000000E2E010")), "sensor")
@@ -98,6 +101,7 @@ Public Class TrayHostTests
             Assert.Contains("value='Porch'", sPage)
             Assert.Contains("0000000000E2E026H", sPage)
             Assert.Contains("name='wdtstring' value='Z'", sPage)
+            Assert.Contains("name='t05sampleinterval' value='1'", sPage)
         Finally
             If oProgram IsNot Nothing AndAlso Not oProgram.HasExited Then oProgram.Kill()
             Run("kill", oTrayer.Id & " " & oX.Id)

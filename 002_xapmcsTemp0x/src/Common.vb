@@ -133,7 +133,7 @@ Module Common
         gArrIniKey = Split("temp05commport t05sampleinterval wdtstring Temp05Version5 VersionAfter416AndUsingV1 userrelay05 RelayCommandDelay " & _
             "metricintemp metrictemp metricbaro metricrain metricwind decimalcharacter ShowIcons StyleSheet Background ShowRejected " & _
             "SignificantDigits DebugLog minimumhumidity limithumidity slowweight fastweight displaykey uid httpport", " ")
-        gArrIniDefault = Split("| | |1|0| | | | | | | |.|1|StyleNoBody.css|Black|1|1|0| | | | | |FF.0007|8015", "|")
+        gArrIniDefault = Split("|1| |1|0| | | | | | | |.|1|StyleNoBody.css|Black|1|1|0| | | | | |FF.0007|8015", "|")
         ReDim gArrIniSection(UBound(gArrIniKey))
         Dim sValue As String
         For i As Integer = 0 To UBound(gArrIniKey)

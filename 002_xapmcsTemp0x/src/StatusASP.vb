@@ -309,7 +309,7 @@ Module StatusASP
                 , tl, "2", "Center"))
       f1.Add("</tr><tr>")
 80:   f1.Add(hs.FormatCell("Sample Interval&nbsp;<input type='text'  size='3' name='t05sampleinterval' value='" _
-                           & HtmlAttribute(GetINISetting("Temp0x", "t05sampleinterval", "", "xapmcsTemp0x.ini")) & "'>&nbsp;mins" _
+                           & HtmlAttribute(GetINISetting("Temp0x", "t05sampleinterval", "1", "xapmcsTemp0x.ini")) & "'>&nbsp;mins" _
                            , tl, "1", "Center"))
 
 
