@@ -55,6 +55,10 @@ Public Class DeviceLineTests
         Assert.Equal("4.98", Settle("000000000000A226V", "4.98"))
         Assert.Equal("2.10", Settle("000000000000A226V", "2.10", 1).Trim)
         Assert.Equal("1", Settle("000000000000A312I", "1"))
+        ' NNE is 22 degrees, and its icon is still NNE's.
+        P.Device.Send("Wind Dirn #01 [000000000000C120] = NNE")
+        Assert.Equal("22", Settle("000000000000C120D", "22"))
+        Assert.Contains("sensors/NNE.gif", Common.SensorDictionary("000000000000C120D").Display(0))
         For Each sSource As String In {"000000000000B126.Humidity", "000000000000C120.WindDirection", "000000000000D11D.WindSpeed", "000000000000D11D.WindGust", "000000000000A226.Voltage", "000000000000A312.DiscreteInput"}
             Assert.True(WaitFor(Function() P.Hub.Messages(sSource).Count > 0), sSource)
         Next
@@ -84,6 +88,11 @@ Public Class DeviceLineTests
         Assert.Equal("0.05", Settle("000000000000E11DR", "0.05"))
         Assert.True(WaitFor(Function() P.Hub.Messages("000000000000E11D.RainToday").Count > 0))
         Assert.True(WaitFor(Function() P.Hub.Messages("000000000000E11D.RainRate").Count > 0))
+        ' A counter on the lightning input counts gallons, with its rate in slot 1.
+        P.Device.Send("Lightning #01 [000000000000G11D] = 1000")
+        Threading.Thread.Sleep(1100)
+        P.Device.Send("Lightning #01 [000000000000G11D] = 1100")
+        Assert.True(WaitFor(Function() Val(Value("000000000000G11D" & Common.gSensorTypeSuffix(29), 1)) > 0))
         Common.SlowWeight = 9
         Common.FastWeight = 1
         Common.SlowBaroAccumulation = 30
@@ -103,6 +112,14 @@ Public Class DeviceLineTests
             Assert.Equal("1", Settle("Relay05_00000000O", "1"))
             Assert.Equal("0", Value("Relay05_00000001O"))
             Assert.True(WaitFor(Function() P.Hub.Messages("0000000000000B10.Temperature").Count > 0))
+            ' Sensor 1 begins a data set, and the second set asks for a report. Calibration 1.5 is
+            ' added in the units read; the humidity line carries no serial.
+            Common.iReceivedDataSet = 1
+            Dim iInfo As Integer = P.Hub.Messages("xAPBSC.info").Count
+            P.Device.Send("Sensor #01 [000000000000A110] = 66.5F", ">", "Humidity #01 = 45%", ">")
+            Assert.Equal("68", Settle("000000000000A110", "68"))
+            Assert.True(WaitFor(Function() P.Hub.Messages("xAPBSC.info").Count > iInfo))
+            Assert.Equal("45", Settle("Humidity05_00001H", "45"))
         Finally
             P.Device.Send("")
             Common.Temp05Version5 = True

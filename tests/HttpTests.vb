@@ -44,8 +44,13 @@ Public Class HttpTests
         Assert.Equal(0S, oSwitch.Ignore(0))
         ' Accepted sensors stay accepted, since the page posts them back as shown.
         Assert.Equal(0S, Common.SensorDictionary("000000000000A110").Ignore(0))
-        HttpPost(P.Url & "/stat", FormBody(HttpGet(P.Url & "/stat"), "Save=Save&wdtstring=&metricbaro=&Reverse" & sRow & "="))
+        sPage = HttpPost(P.Url & "/stat", FormBody(HttpGet(P.Url & "/stat"), "Save=Save&wdtstring=&metricbaro=&Reverse" & sRow & "="))
         Assert.False(Common.MetricBaro)
+        ' A page left open across a restart is saved before the program has drawn one: its rows
+        ' cannot be told apart, so the sensors keep what they have.
+        GetType(Common).Assembly.GetType("xapmcsTemp0x.StatusASP").GetField("oRS", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        HttpPost(P.Url & "/stat", FormBody(sPage, "Save=Save"))
+        Assert.Equal("2.5", Common.hs.GetIniSetting("Devices_Cal", "000000000000A312I", "", "xapmcsTemp0x.ini"))
     End Sub
 
     <Fact>
@@ -73,6 +78,37 @@ Public Class HttpTests
         Assert.Equal(aUp.Count, fSerials(sPage).Count)
         Assert.EndsWith("</body></html>", sPage)
         HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&Serial=Serial")
+    End Sub
+
+    <Fact>
+    Public Sub EveryColumnSortsNoHeaderSwitchesAndSaveFollowsTheDrawnOrder()
+        ' Not accepted yet, and first by serial.
+        P.Device.Send("Temp #01 [0000000000000010] = 60.0F")
+        Assert.True(WaitFor(Function() Common.SensorDictionary.ContainsKey("0000000000000010")))
+        P.Device.Clear()
+        Assert.EndsWith("</body></html>", HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&Rev=Rev"))
+        Dim sPage As String = HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&A=A")
+        Dim aAccepted As List(Of Boolean) = Text.RegularExpressions.Regex.Matches(sPage, "value='1' ( checked )?name='Ignore\d+'").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Success).ToList
+        Assert.Contains(False, aAccepted)
+        Assert.Equal(aAccepted.OrderByDescending(Function(b) b), aAccepted)
+        HttpPost(P.Url & "/stat", FormBody(sPage, "Save=Save&Name" & RowOf(sPage, "0000000000000010") & "=Shed"))
+        Assert.Equal("Shed", Common.hs.GetIniSetting("Devices_Name", "0000000000000010", "", "xapmcsTemp0x.ini"))
+        Threading.Thread.Sleep(1500)
+        Assert.DoesNotContain("RLYes", P.Device.Received)
+        ' A key without a column of its own gives the serial order again.
+        HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&Status=Status")
+    End Sub
+
+    <Fact>
+    Public Sub APageThatFailsGetsAnErrorReply()
+        Dim oHost As Object = xapHTTPTray.Headers.oCallback
+        xapHTTPTray.Headers.oCallback = New FaultyHost(oHost) With {.ThrowOnPage = True}
+        Try
+            Dim ex = Assert.Throws(Of WebException)(Sub() HttpGet(P.Url & "/comm"))
+            Assert.Equal(HttpStatusCode.InternalServerError, CType(ex.Response, HttpWebResponse).StatusCode)
+        Finally
+            xapHTTPTray.Headers.oCallback = oHost
+        End Try
     End Sub
 
     <Fact>
@@ -152,6 +188,7 @@ Public Class HttpTests
             Dim sCurl As String = "netns exec xaptest curl -s -m 10 -o /dev/null -w %{http_code} "
             Assert.Equal("401", fRun(sCurl & "http://10.203.0.1:" & ProgramFixture.HTTP_PORT & "/stat"))
             Assert.Equal("401", fRun(sCurl & "-u admin:wrong http://10.203.0.1:" & ProgramFixture.HTTP_PORT & "/stat"))
+            Assert.Equal("401", fRun(sCurl & "-u admin:SECRET http://10.203.0.1:" & ProgramFixture.HTTP_PORT & "/stat"))
             Assert.Equal("200", fRun(sCurl & "-u admin:secret http://10.203.0.1:" & ProgramFixture.HTTP_PORT & "/stat"))
         Finally
             fRun("netns del xaptest")

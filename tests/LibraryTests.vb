@@ -32,6 +32,16 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ALogFileGetsItsNewLinesAfterItsOldOnes()
+        Dim sFile As String = Path.Combine(ProgramFixture.Folder, "Data", "append.txt")
+        File.WriteAllText(sFile, "old line" & vbCrLf)
+        Dim oLog As New xapHTTPTray.tsoNet(sFile)
+        oLog.Writeline("new")
+        oLog.Close()
+        Assert.Equal("old line" & vbCrLf & "new" & vbCrLf, File.ReadAllText(sFile))
+    End Sub
+
+    <Fact>
     Public Sub ItemsPathsAndNames()
         Assert.Equal("b", Common.hs.StringItem("a,b,c", 2, ","))
         Assert.Equal("", Common.hs.StringItem("a,b,c", 4, ","))

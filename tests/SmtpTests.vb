@@ -65,6 +65,14 @@ Public Class SmtpTests
             Assert.StartsWith("354 ", a.Say("DATA"))
             Assert.StartsWith("250 ", a.Say("Subject: " & sSubject & vbCrLf & vbCrLf & "Hello" & vbCrLf & "."))
         Next
+        ' A MIME mail: its headers come first, the rest and the end of data later.
+        Assert.StartsWith("250 ", a.Say("MAIL FROM:<me@example.org>"))
+        Assert.StartsWith("250 ", a.Say("RCPT TO:<you@example.org>"))
+        Assert.StartsWith("354 ", a.Say("DATA"))
+        Dim bHeaders() As Byte = Text.Encoding.ASCII.GetBytes("Subject: Third mail" & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: multipart/mixed; boundary=""XYZ""" & vbCrLf & vbCrLf)
+        a.Client.GetStream.Write(bHeaders, 0, bHeaders.Length)
+        Threading.Thread.Sleep(300)
+        Assert.StartsWith("250 ", a.Say("--XYZ" & vbCrLf & vbCrLf & "Hello" & vbCrLf & "--XYZ--" & vbCrLf & "."))
         Assert.StartsWith("5", a.Say("WHAT now"))
         ' A second client at the same time is served too.
         Dim b As New Session
@@ -79,5 +87,6 @@ Public Class SmtpTests
         Dim sTrace As String = IO.File.ReadAllText(Common.hs.MessageFile)
         Assert.Contains("SMTP mail from <me@example.org> to <you@example.org> Subject: First mail", sTrace)
         Assert.Contains("Subject: Second mail", sTrace)
+        Assert.Contains("Subject: Third mail", sTrace)
     End Sub
 End Class

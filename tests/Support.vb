@@ -101,6 +101,41 @@ Public Class FakeDevice
     End Sub
 End Class
 
+''' <summary>
+''' Stands before the program's form and hands it every call, but throws from SendPage while
+''' ThrowOnPage is set, and from the next xAPMessage when ThrowOnMessage is set.
+''' </summary>
+Public Class FaultyHost
+    Private ReadOnly oHost As Object
+    Public ThrowOnPage As Boolean
+    Public ThrowOnMessage As Boolean
+
+    Public Sub New(ByVal oProgramHost As Object)
+        oHost = oProgramHost
+    End Sub
+
+    Public Function GetProperty(ByVal sName As String) As Object
+        Return oHost.GetProperty(sName)
+    End Function
+
+    Public Function SendPage(ByVal oRequest As xapHTTPTray.Request, ByRef sPage As String) As String
+        If ThrowOnPage Then Throw New InvalidOperationException("page failed")
+        Return oHost.SendPage(oRequest, sPage)
+    End Function
+
+    Public Sub xAPMessage(ByVal oMessage As xapHTTPTray.XapMessage)
+        If ThrowOnMessage Then
+            ThrowOnMessage = False
+            Throw New InvalidOperationException("message failed")
+        End If
+        oHost.xAPMessage(oMessage)
+    End Sub
+
+    Public Sub TraySelection(ByVal iLine As Short)
+        oHost.TraySelection(iLine)
+    End Sub
+End Class
+
 Public Module Wait
     Public Function WaitFor(ByVal fTest As Func(Of Boolean), Optional ByVal iSeconds As Integer = 10) As Boolean
         Dim dEnd As Date = Now.AddSeconds(iSeconds)

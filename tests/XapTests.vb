@@ -46,6 +46,28 @@ Public Class XapTests
     End Sub
 
     <Fact>
+    Public Sub ReceivedMessagesKeepTheirSectionsAndOneThatFailsStopsNoLaterOne()
+        Dim m As New xapHTTPTray.XapMessage
+        m.FromXap(Message("acme.any", "*", "first" & vbLf & "{" & vbLf & "a=1" & vbLf & "}" & vbLf & "second" & vbLf & "{" & vbLf & "b=2" & vbLf & "}" & vbLf))
+        Assert.Equal({"first", "second"}, m.MsgSection)
+        Assert.Equal("2", m.GetItem("second", "b"))
+
+        Dim oHost As Object = xapHTTPTray.Headers.oCallback
+        Dim oFaulty As New FaultyHost(oHost) With {.ThrowOnMessage = True}
+        xapHTTPTray.Headers.oCallback = oFaulty
+        Try
+            P.Hub.Send(Message("acme.any", Common.PLUGIN_XAP_SOURCE, "x" & vbLf & "{" & vbLf & "}" & vbLf))
+            Assert.True(WaitFor(Function() Not oFaulty.ThrowOnMessage))
+            Threading.Thread.Sleep(500)
+            P.Device.Clear()
+            P.Hub.Send(Message("Temp0x.cmd", Common.PLUGIN_XAP_SOURCE, "output.command" & vbLf & "{" & vbLf & "Command=VER" & vbLf & "}" & vbLf))
+            Assert.True(WaitFor(Function() P.Device.Received.Contains("VER")), P.Device.Received)
+        Finally
+            xapHTTPTray.Headers.oCallback = oHost
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PeriodicReportSendsInfoMessages()
         P.Device.Send("Temp #01 [00000000000XA110] = 66.0F")
         Dim iBefore As Integer = P.Hub.Messages("xAPBSC.info").Count

@@ -282,6 +282,8 @@ Public Class Application
 
             bBusyWithReceivedMessage = False
         Catch ex As Exception
+            ' A message that failed must not keep the later ones out.
+            bBusyWithReceivedMessage = False
             hsWritelogFileEx(PLUGIN_NAME, "Main OnMessage", ex.Message)
         End Try
 

@@ -2,8 +2,8 @@ Imports System.Net
 
 Public Class HttpWorker
     ''' <summary>
-    ''' Runs once per accepted request. The Finally always queues a fresh worker for the next
-    ''' request, so the listener keeps accepting even when this request throws.
+    ''' Runs once per accepted request. The Finally queues a fresh worker for the next request, so
+    ''' the listener keeps accepting even when this request throws, until it is stopped or closed.
     ''' </summary>
     Public Sub Handle(ByVal ar As IAsyncResult)
         Dim listener As HttpListener = DirectCast(ar.AsyncState, HttpListener)
@@ -18,9 +18,15 @@ Public Class HttpWorker
             End If
         Catch ex As HttpListenerException
             If DebugLog Then hsWritelogEx(PLUGIN_DEBUG, "HTTPWorker ", ex.Message)
+        Catch ex As ObjectDisposedException
+            If DebugLog Then hsWritelogEx(PLUGIN_DEBUG, "HTTPWorker ", ex.Message)
         Finally
-            Dim nextWorker As New HttpWorker()
-            listener.BeginGetContext(New AsyncCallback(AddressOf nextWorker.Handle), listener)
+            Try
+                Dim nextWorker As New HttpWorker()
+                listener.BeginGetContext(New AsyncCallback(AddressOf nextWorker.Handle), listener)
+            Catch ex As InvalidOperationException
+                ' A stopped or closed listener takes no next request.
+            End Try
         End Try
 
     End Sub
@@ -48,9 +54,9 @@ Public Class HttpWorker
         If TypeOf context.User.Identity Is HttpListenerBasicIdentity Then
             basicIdentity = DirectCast(context.User.Identity, HttpListenerBasicIdentity)
 
-            ' Name and password both match regardless of letter case. Only Basic identities get
-            ' this far.
-            If LCase(basicIdentity.Name) = LCase(gLoginUserName) And LCase(basicIdentity.Password) = LCase(gLoginPassword) Then
+            ' The name matches regardless of letter case, the password only exactly. Only Basic
+            ' identities get this far.
+            If LCase(basicIdentity.Name) = LCase(gLoginUserName) And basicIdentity.Password = gLoginPassword Then
                 Return True
             End If
         End If
@@ -120,6 +126,9 @@ Public Class HttpWorker
 
         Catch ex As Exception
             hsWritelogEx(PLUGIN_NAME, "ProcessURI ", ex.Message)
+            ' The client gets an error reply instead of waiting on an open connection.
+            Context.Response.StatusCode = 500
+            Context.Response.Close()
         End Try
 
     End Sub

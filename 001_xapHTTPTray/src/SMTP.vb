@@ -7,6 +7,7 @@ Public Class SMTP
     Const SMTP_NULL As Short = 0
     Const SMTP_HEADER As Short = 1
     Const SMTP_DATA As Short = 2
+    Const SMTP_MIME As Short = 3
 
     Public State As Short
     Public Stream As IO.MemoryStream
@@ -39,7 +40,7 @@ Public Class SMTP
     End Function
 
     Private Function DoLine(ByVal sLine As String, ByVal sRemoteHost As String) As String
-        If State = SMTP_DATA Then
+        If State = SMTP_DATA Or State = SMTP_MIME Then
             If sLine = "." Then
                 State = SMTP_HEADER
                 hsWritelog(PLUGIN_NAME, "SMTP mail from " & sFrom & " to " & sTo & " Subject: " & sSubject & " (" & sRemoteHost & ")")

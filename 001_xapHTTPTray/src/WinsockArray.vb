@@ -179,20 +179,21 @@ Public Class WinsockArray
             bBuffer = Winsock.Get()
             sRemoteIP = Winsock.RemoteHost
 
-            ' In MIME state the bytes are only appended. Nothing goes to the handler and no reply
-            ' is sent.
+            ' In MIME state the bytes are appended, and the text still goes to the handler, which
+            ' ends the mail at its end-of-data line.
             If oSMTP.State = SMTP_MIME Then
                 oSMTP.Stream.Write(bBuffer, 0, bBuffer.Length)
+                DoSMTPResponse(oSMTP.DoIt(ByteArrayToString(bBuffer), Winsock.RemoteHost))
             Else
                 sItemData = ByteArrayToString(bBuffer)
-                iBoundrystart = InStr(sItemData, "boundry=" & Chr(34), CompareMethod.Text)
+                iBoundrystart = InStr(sItemData, "boundary=" & Chr(34), CompareMethod.Text)
 
                 If iBoundrystart > 0 Then
                     ' MIME mode starts only when the boundary marker and the MIME-Version header
                     ' arrive in the same chunk.
                     If InStr(sItemData, "MIME-Version:", CompareMethod.Binary) > 0 Then
                         oSMTP.State = SMTP_MIME
-                        iMimestart = iBoundrystart + ("boundry" & Chr(34)).Length
+                        iMimestart = iBoundrystart + ("boundary=" & Chr(34)).Length
                         iLenIn = InStr(iMimestart, sItemData, Chr(34), CompareMethod.Binary)
                         If iLenIn > 0 Then
                             oSMTP.Boundry = Mid(sItemData, iMimestart, iLenIn - iMimestart)
@@ -207,9 +208,8 @@ Public Class WinsockArray
             End If
 
         Catch ex As Exception
-            If bTCPDebug Then
-                xapGlobal.hsWritelogEx(PLUGIN_DEBUG, "socket_DataArrival ", ex.Message)
-            End If
+            xapGlobal.hsWritelogEx(PLUGIN_NAME, "socket_DataArrival ", ex.Message)
+            DoSMTPResponse("451 Local error in processing")
         End Try
     End Sub
 

@@ -179,7 +179,8 @@ Imports System.Runtime.InteropServices
       Dim iSectionNumber As Short
       iSectionNumber = -1
       For iLooper = 2 To UBound(SplitMessage)
-        If SplitMessage(iLooper) = "}" Then
+        ' The closing brace of the last section has no name after it and opens no section.
+        If SplitMessage(iLooper) = "}" AndAlso iLooper < UBound(SplitMessage) AndAlso SplitMessage(iLooper + 1) <> "" Then
           iSectionNumber += 1
           iLooper += 1
           ' The section index is stored as text and converted back in GetItem. A repeated

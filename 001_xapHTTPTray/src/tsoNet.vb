@@ -15,6 +15,8 @@ Public Class tsoNet
 
 		' STANDARD WAY TO OPEN TEXT FILES IN VB
 		oFileStream = New FileStream (sFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+		' Lines are added after any text the file already holds.
+		oFileStream.Seek (0, SeekOrigin.End)
 	End Sub
 
 	Private Sub Class_Terminate_Renamed()

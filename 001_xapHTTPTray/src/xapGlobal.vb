@@ -162,6 +162,8 @@ Module xapGlobal
     Dim errorMessage As String
     If Err.Number <> 0 Then
       errorMessage = " Line " & Erl() & " " & Err.Description
+    ElseIf s3 <> "" Then
+      errorMessage = " " & s3
     Else
       errorMessage = ""
     End If
@@ -186,12 +188,13 @@ Module xapGlobal
     Dim traceMsg As String
     Dim suppressEvent As Boolean
     Dim supressEventViewer As Boolean
-    ' Legacy Err state is reported once, with its line from Erl, and then cleared.
+    ' Legacy Err state is reported once, with its line from Erl, and then cleared. Otherwise
+    ' the error text s3 is written.
     If Err.Number <> 0 Then
       errorMessage = " Line " & Erl() & " " & Err.Description
       Err.Clear()
     Else
-      errorMessage = ""
+      errorMessage = s3
     End If
 
     ' For "Debug" sources the source name is left out of the trace line and the first trace

@@ -165,7 +165,7 @@ Module CommPort
             CheckIP() 'Detect a change in Temp05 IP address.
 370:        If Temp05CommPortOpened Then
 380:            If cmd And Temp05Version5 Then
-410:                WDTStringIndex = 1
+410:                If WDTStringIndex > Len(WDTString) Then WDTStringIndex = 1
 430:                T05WDTCount = T05WDTCount - 1
 440:                If T05WDTCount < 0 Then
 450:                    T05WDTCount = T05WDTInterval
@@ -1201,7 +1201,7 @@ Module CommPort
 220:                tag4 = Mid(tag4, 2)
 230:            End If
 
-240:            If tag4 = "01" Then    'if its sensor 1
+240:            If tag4 = "1" Then    'if its sensor 1, its leading 0 gone
 250:                iReceivedDataSet = iReceivedDataSet + 1
                     ' The second data set marks the first complete scan, so the query is issued
                     ' then.
@@ -1242,6 +1242,8 @@ Module CommPort
 550:                v = Math.Round((CSng(MakeNumber(v)) - 32) / 1.8 + ValueBefore, 1)
 560:            ElseIf Not MetricTemp And isC Then
 570:                v = Math.Round(CSng(MakeNumber(v)) * 1.8 + 32 + ValueBefore, 1)
+                Else
+                    v = Math.Round(CSng(MakeNumber(v)) + ValueBefore, 1)
 580:            End If
 590:            If DebugLog Then
 600:                hsWritelogEx("xapmcsTemp0x Debug", "V4 Temp05 Temp Sensor Save " & strHomeID & ", " & v)
@@ -1285,6 +1287,7 @@ Module CommPort
 
 950:        If Left(data, 11) = "Humidity = " Then
 960:            v = Replace(Trim(Mid$(data, 11)), ".", decimalCharacter)
+                v2 = "Humidity05_00001" ' no serial: a fixed key, like the relays', for humidity 01
 970:            If v = "???" Then
 980:                FormatError(v2, "??? Response")
 990:            End If
@@ -1292,6 +1295,7 @@ Module CommPort
 1010:       End If
 1020:       If Left(data, 10) = "Humidity #" Then    ' Humidity #01 = 62>, 26.5%>
 1030:           tag4 = Mid(data, 11, 2)
+                v2 = "Humidity05_000" & tag4
 1040:           X = InStr(data, "=")
 1050:           v = Replace(Trim(Mid$(data, X + 1)), ".", decimalCharacter)
 1060:           If v = "???" Then
@@ -1659,6 +1663,8 @@ Module CommPort
 770:                If MetricRain Then    ' convert gallons to litres
 780:                    lastValue = CStr(Math.Round(CSng(MakeNumber(lastValue)) * 4.544, 2))
 790:                    strValue4 = RateofUseinMetric * 4.544
+                    Else
+                        strValue4 = RateofUseinMetric
 800:                End If
 810:            End If
 820:            strDrainRate = Math.Round(strValue4, 2)

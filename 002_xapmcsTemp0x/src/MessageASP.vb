@@ -429,7 +429,8 @@ Module MessageASP
             Err.Clear()
             iStep = 230
         Catch excep As Exception
-            BuildHSHeader = ""
+            hsWritelogEx("xapmcsTemp0x", "BuildHSHeader step " & iStep, excep.Message)
+            BuildHSHeader = hs.CustomHeader(oRequest, sValue, "", gBackground, "x", gStyleSheet, "", "", "", "", "", "")
         End Try
 
     End Function

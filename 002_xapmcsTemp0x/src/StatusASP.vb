@@ -56,7 +56,8 @@ Module StatusASP
 80:     sDirection = ""
 90:   End If
 100:  sSort = UCase(Replace(GetINISetting("Temp0x", "StatusSortKey", "Serial", "xapmcsTemp0x.ini"), """", ""))
-110:  If sSort <> "SERIAL" And sSort <> "STATUS" And sSort <> "NAME" And sSort <> "CHANGED" And sSort <> "TYPE" And sSort <> "ID" Then
+110:  If sSort <> "SERIAL" And sSort <> "NAME" And sSort <> "CHANGED" And sSort <> "TYPE" And sSort <> "ACCEPT" And sSort <> "PRESENT" And _
+        sSort <> "CALIBRATION" And sSort <> "REVERSE" And sSort <> "CONTROL" Then
 120:    sSort = "SERIAL"
 130:    pSort = sSort
 140:  End If
@@ -753,11 +754,13 @@ Module StatusASP
 20:   ClientRequest = True
 600:  sX = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & _
           oRequest.Form("Serial") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Poll") & _
-          oRequest.Form("Changed") & oRequest.Form("Control")
+          oRequest.Form("Rev") & oRequest.Form("Changed") & oRequest.Form("Control")
 
       ' Ignore the command line since if it existed, it is in this request
 
 30:   If oRequest.Form("Save") <> "" Then
+        ' Rows are known only from a page drawn since the start; without one the sensors are left as they are.
+        If oRS IsNot Nothing Then
 40:     hs.ClearIniSection("Devices_Name", "xapmcsTemp0x.ini")
 50:     hs.ClearIniSection("Devices_Ignore", "xapmcsTemp0x.ini")
 60:     hs.ClearIniSection("Devices_Cal", "xapmcsTemp0x.ini")
@@ -768,7 +771,8 @@ Module StatusASP
 130:    If oRS.Rows.Count > 0 Then
           oDataView = oRS.DefaultView
           oDataView.RowFilter = ("")
-          oDataView.Sort = "Serial"
+          ' in the order the page drew the rows
+          oDataView.Sort = Trim(sSort & " " & sDirection)
           For Each oSortedRow In oDataView
 
 150:        sV = CStr(i)
@@ -784,6 +788,15 @@ Module StatusASP
 871:        End If
 
 200:        sR = oRequest.Form("Reverse" & sV)
+            ' a rejected row the page hid was not posted, so it keeps its own settings
+            If Not gShowRejected And oSortedRow.Item("Accept") = 2 Then
+              sName = oSortedRow.Item("Name").ToString
+              sCal = oSortedRow.Item("Calibration").ToString
+              sType = oSortedRow.Item("Type").ToString
+              sA = CStr(2)
+              sR = IIf(oSortedRow.Item("Reverse"), "1", "")
+              i -= 1
+            End If
 
 210:        sV = oSortedRow.Item("Key").ToString
 220:        If Len(sV) = 18 Then
@@ -800,6 +813,7 @@ Module StatusASP
 330:        i += 1
 340:      Next
 350:    End If
+        End If
 
 
 360:
@@ -862,7 +876,7 @@ Module StatusASP
 490:    sClick = oRequest.Form("clientinput")
         ' This part handles the JavaScript submits
 500:
-510:    If sClick <> "" Then
+510:    If sClick <> "" And sClick <> "yes" Then
           sRelay = sClick.Substring(1)
 520:      sCommand = oRequest.Form("clientvalue")
           If DebugLog Then

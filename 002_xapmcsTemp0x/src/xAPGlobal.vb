@@ -451,9 +451,8 @@ Module xAPGlobal
 
             If sUID <> "*" Then
                 ' An empty UID or one longer than four characters makes FromHex return -1, which
-                ' then acts like "*" and addresses every sensor. A UID above 7FFF makes FromHex
-                ' return 0.
-                iUID = CType(FromHex(sUID), Short)
+                ' then acts like "*" and addresses every sensor.
+                iUID = FromHex(sUID)
             Else
                 iUID = -1
             End If
@@ -461,10 +460,10 @@ Module xAPGlobal
             For Each kvp As KeyValuePair(Of String, Sensor) In SensorDictionary
                 Dim xSensor As Sensor = kvp.Value
                 sQuery(1) = xSensor.SerialNumber.ToLower
-                ' bAll is set once per sensor, not per channel, so a mask mismatch on channel 0
-                ' also rules out channel 1.
-                Dim bAll As Boolean = True
                 For i As Short = 0 To 1S
+                    ' bAll is set per channel, so a mask mismatch on channel 0 does not rule out
+                    ' channel 1.
+                    Dim bAll As Boolean = True
                     If xSensor.FunctionType(i) < 0 Then
                         Exit For
                     ElseIf (xSensor.UIDindex = iUID OrElse iUID = -1) AndAlso (xSensor.FunctionType(i) = 12 OrElse xSensor.FunctionType(i) = 10) Then
@@ -473,11 +472,10 @@ Module xAPGlobal
                         Dim sKey As String = kvp.Key
                         If sKey.Length > 17 Then
                             ' Field 3 of the mask is matched against the key text after position
-                            ' 17, or "0" for short keys. It is not the channel number that
-                            ' BSCQuery compares.
+                            ' 17, or the channel number for short keys, as BSCQuery publishes them.
                             sQuery(3) = sKey.Substring(17)
                         Else
-                            sQuery(3) = "0"
+                            sQuery(3) = CStr(i)
                         End If
                         For k As Short = 0 To 3S
                             If sMask(k) <> "*" AndAlso sQuery(k) <> sMask(k) Then bAll = False : Exit For
@@ -566,11 +564,10 @@ Module xAPGlobal
             Else
                 c(0) = UCase(Microsoft.VisualBasic.Left(sNumber, 1)) : c(1) = UCase(Mid(sNumber, 2, 1)) : c(2) = UCase(Mid(sNumber, 3, 1)) : c(3) = UCase(Microsoft.VisualBasic.Right(sNumber, 1))
             End If
-            Dim iNumber As Short = 0S
+            Dim iNumber As Integer = 0
             For i = 0 To 3
                 If IsNumeric(c(i)) Then
-                    ' The accumulator is a Short, so "7FFF" (32767) fits but "8000" overflows. The
-                    ' catch logs it and the function returns 0.
+                    ' The accumulator is an Integer, so "FFFF" (65535) fits.
                     iNumber = (iNumber * 16) + CInt(Val(c(i)))
                 Else
                     ' Letters are mapped by their character code, so A gives 10 and F gives 15.
@@ -632,10 +629,10 @@ Module xAPGlobal
                     sKeyword.Add("Wind Dir'")
                     sKeyword.Add(" src='/images/")
                     sKeyword.Add("sensors/")
-                    ' Int truncates where WindText rounds. For 40 degrees (1.78 sectors) this
-                    ' gives sector 1 here but sector 2 in the text. Results outside the table are
-                    ' clamped to its first or last entry.
-                    sKeywordtype = Int(CSng(Val(strValue)) / 22.5)
+                    ' Rounded to the nearest sector as WindText does, so 40 degrees (1.78
+                    ' sectors) gives sector 2, and 350 wraps round to N. Results below the table
+                    ' are clamped to its first entry.
+                    sKeywordtype = Math.Round(CSng(Val(strValue)) / 22.5) Mod (UBound(dirTable) + 1)
                     If sKeywordtype < 0 Then
                         sKeywordtype = 0
                     ElseIf sKeywordtype > UBound(dirTable) Then

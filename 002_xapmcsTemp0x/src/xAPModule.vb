@@ -63,8 +63,8 @@ Module xAPModule
             ElseIf xMsg.CompareClass("Temp0x.cmd") Then
                 sMessage = xMsg.GetItem("output.command", "Command")
 
-                ' An empty command sends nothing to the device.
-                If sMessage <> "" Then
+                ' An empty or missing command ("Unknown") sends nothing to the device.
+                If sMessage <> "" And sMessage <> "Unknown" Then
 
                     iRet = InStr(sMessage, " ")
                     If iRet > 0 Then 'we have a commnd with string
