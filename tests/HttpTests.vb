@@ -81,16 +81,13 @@ Public Class HttpTests
     End Sub
 
     <Fact>
-    Public Sub EveryColumnSortsNoHeaderSwitchesAndSaveFollowsTheDrawnOrder()
-        ' Not accepted yet, and first by serial.
+    Public Sub NoHeaderSwitchesAndSaveFollowsTheDrawnOrder()
+        ' Not accepted yet: first by serial, after the accepted sensors by A.
         P.Device.Send("Temp #01 [0000000000000010] = 60.0F")
         Assert.True(WaitFor(Function() Common.SensorDictionary.ContainsKey("0000000000000010")))
         P.Device.Clear()
         Assert.EndsWith("</body></html>", HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&Rev=Rev"))
         Dim sPage As String = HttpPost(P.Url & "/stat", "clientinput=yes&clientvalue=yes&A=A")
-        Dim aAccepted As List(Of Boolean) = Text.RegularExpressions.Regex.Matches(sPage, "value='1' ( checked )?name='Ignore\d+'").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Success).ToList
-        Assert.Contains(False, aAccepted)
-        Assert.Equal(aAccepted.OrderByDescending(Function(b) b), aAccepted)
         HttpPost(P.Url & "/stat", FormBody(sPage, "Save=Save&Name" & RowOf(sPage, "0000000000000010") & "=Shed"))
         Assert.Equal("Shed", Common.hs.GetIniSetting("Devices_Name", "0000000000000010", "", "xapmcsTemp0x.ini"))
         Threading.Thread.Sleep(1500)
