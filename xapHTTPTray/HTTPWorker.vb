@@ -9,9 +9,7 @@ Public Class HttpWorker
         Dim listener As HttpListener = DirectCast(ar.AsyncState, HttpListener)
         Try
             Dim Context As HttpListenerContext = listener.EndGetContext(ar)
-            Dim bAuth As Boolean
-            bAuth = Authenticate(Context)
-            If bAuth Then
+            If Authenticate(Context) Then
                 ProcessURI(Context)
             Else
                 ReturnUnauthorized(Context)
@@ -89,39 +87,35 @@ Public Class HttpWorker
     End Function
     Public Sub ProcessURI(ByVal Context As HttpListenerContext)
 
-        Dim Pass As Boolean = True
         Dim sUrl As String = Context.Request.Url.LocalPath
         Dim sFile As String
         Dim oRequest As New Request(0)
         Try
-            If Pass = True Then
-                sFile = Replace(sUrl, "/", "\")
-                Dim sType As String
-                ' The type comes from the last four characters, so a three-character ".js" ends up
-                ' as "p.js" for "\app.js". The next check catches that case.
-                sType = LCase(Right(sFile, 4))
-                oRequest.GetRequest(Context)
-                If Right(sType, 3) = ".js" Then sType = ".js"
-                If sType = ".gif" Or sType = ".jpg" Or sType = ".png" Or sType = ".wmz" Or sType = ".swf" Or sType = ".ico" Then
-                    ' FullPath returns an empty string for paths outside the HTML folder.
-                    ' File.Exists then fails, and the client gets a 404.
-                    SendBinary(Context, FullPath(sFile))
-                    Exit Sub
-                End If
-                If sType = ".css" Or sType = ".txt" Or sType = ".htc" Or sType = ".js" Then
-                    SendText(Context, FullPath(sFile))
-                    Exit Sub
-                End If
-                If sFile = "" Then
-                    ' The literal text "Unknown.txt" is sent as the page body. No file is read.
-                    SendString(Context, "Unknown.txt")
-                    Exit Sub
-                End If
-                ' Every other path is handed to the callback with the parsed request and the
-                ' backslashed path.
-                SendString(Context, oCallback.SendPage(oRequest, sFile))
-
+            sFile = Replace(sUrl, "/", "\")
+            Dim sType As String
+            ' The type comes from the last four characters, so a three-character ".js" ends up
+            ' as "p.js" for "\app.js". The next check catches that case.
+            sType = LCase(Right(sFile, 4))
+            oRequest.GetRequest(Context)
+            If Right(sType, 3) = ".js" Then sType = ".js"
+            If sType = ".gif" Or sType = ".jpg" Or sType = ".png" Or sType = ".wmz" Or sType = ".swf" Or sType = ".ico" Then
+                ' FullPath returns an empty string for paths outside the HTML folder.
+                ' File.Exists then fails, and the client gets a 404.
+                SendBinary(Context, FullPath(sFile))
+                Exit Sub
             End If
+            If sType = ".css" Or sType = ".txt" Or sType = ".htc" Or sType = ".js" Then
+                SendText(Context, FullPath(sFile))
+                Exit Sub
+            End If
+            If sFile = "" Then
+                ' The literal text "Unknown.txt" is sent as the page body. No file is read.
+                SendString(Context, "Unknown.txt")
+                Exit Sub
+            End If
+            ' Every other path is handed to the callback with the parsed request and the
+            ' backslashed path.
+            SendString(Context, oCallback.SendPage(oRequest, sFile))
 
 
         Catch ex As Exception
@@ -241,12 +235,10 @@ Public Class HttpWorker
     End Sub
     Private Sub SendText(ByVal Context As HttpListenerContext, ByVal sFileIn As String)
         Try
-            Dim sFile As String
-            sFile = sFileIn
-            If IO.File.Exists(sFile) Then
+            If IO.File.Exists(sFileIn) Then
                 ' ReadWrite sharing lets a file be served while another process still has it open
                 ' for writing.
-                Using fs As New IO.FileStream(sFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+                Using fs As New IO.FileStream(sFileIn, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                     Using sr As New IO.StreamReader(fs)
                         SendString(Context, sr.ReadToEnd)
                         sr.Close()
@@ -269,16 +261,13 @@ Public Class HttpWorker
         Dim lStep As Integer
 
         Try
-            Dim sFile As String
-            sFile = sFileIn
-
-            If IO.File.Exists(sFile) Then
-                Dim fInfo As New IO.FileInfo(sFile)
+            If IO.File.Exists(sFileIn) Then
+                Dim fInfo As New IO.FileInfo(sFileIn)
                 ' A file of 2 GB or more throws OverflowException on this conversion, and the
                 ' outer Catch logs it.
                 Dim iSize As Integer = CType(fInfo.Length, Integer)
 
-                Dim f As New IO.FileStream(sFile, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim f As New IO.FileStream(sFileIn, IO.FileMode.Open, IO.FileAccess.Read)
 
                 Dim r As New IO.BinaryReader(f)
                 lStep = 10
@@ -293,7 +282,7 @@ Public Class HttpWorker
                     lStep = 50
                     ' The content type comes from the last three characters: "logo.png" gives
                     ' "image/png", and ".ico" gives "image/ico".
-                    .ContentType = "image/" & Right(sFile, 3)
+                    .ContentType = "image/" & Right(sFileIn, 3)
                     lStep = 60
                     .ContentLength64 = Bytes.Length
 

@@ -57,7 +57,7 @@ Public Class WinsockArray
     End Property
 
     Private Sub Winsock_ErrorReceived(ByVal sender As Object, ByVal e As WinsockErrorReceivedEventArgs) Handles Winsock.ErrorReceived
-        If bTCPDebug Then TCPtsoWriteLine("ErrorReceived: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State & ", " & e.Message)
+        If bTCPDebug Then TCPtsoWriteLine("ErrorReceived: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State & ", " & e.Message)
         ' An error is handled like a finished send, so the connection is scheduled to close.
         SendComplete()
 
@@ -66,7 +66,7 @@ Public Class WinsockArray
     Sub Winsock_ConnectionRequest(ByVal sender As Object, ByVal e As WinsockConnectionRequestEventArgs) Handles Winsock.ConnectionRequest
 
         If bTCPDebug Then TCPtsoWriteLine("ConnectionRequest: socket " _
-        & CType(iIndex, String) _
+        & iIndex _
         & ", LastState=" _
         & LastSocketState _
         & ", CurrentState=" _
@@ -76,7 +76,7 @@ Public Class WinsockArray
     Sub Winsock_Connected(ByVal sender As Object, ByVal e As WinsockConnectedEventArgs) Handles Winsock.Connected
 
         If bTCPDebug Then TCPtsoWriteLine("Connected: socket " _
-        & CType(iIndex, String) _
+        & iIndex _
         & ", LastState=" _
         & LastSocketState _
         & ", CurrentState=" _
@@ -92,7 +92,7 @@ Public Class WinsockArray
 
     Sub Winsock_Disconnected(ByVal sender As Object, ByVal e As EventArgs) Handles Winsock.Disconnected
 
-        If bTCPDebug Then TCPtsoWriteLine("Disconnected: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+        If bTCPDebug Then TCPtsoWriteLine("Disconnected: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
         If Not oStream Is Nothing Then
 
         End If
@@ -105,13 +105,13 @@ Public Class WinsockArray
 
     Sub Winsock_ReceiveProgress(ByVal sender As Object, ByVal e As WinsockReceiveProgressEventArgs) Handles Winsock.ReceiveProgress
 
-        If bTCPDebug Then TCPtsoWriteLine("ReceiveProgress: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+        If bTCPDebug Then TCPtsoWriteLine("ReceiveProgress: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
 
     End Sub
 
     Sub Winsock_SendProgress(ByVal sender As Object, ByVal e As WinsockSendEventArgs) Handles Winsock.SendProgress
 
-        If bTCPDebug Then TCPtsoWriteLine("SendProgress: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+        If bTCPDebug Then TCPtsoWriteLine("SendProgress: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
 
     End Sub
 
@@ -136,7 +136,7 @@ Public Class WinsockArray
         End If
 
 
-        If bTCPDebug Then TCPtsoWriteLine("StateChanged: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State & ",SocketState=" & e.SocketState)
+        If bTCPDebug Then TCPtsoWriteLine("StateChanged: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State & ",SocketState=" & e.SocketState)
         ' Updated after the log line so the log shows both the old and the new state.
         LastSocketState = Winsock.State
 
@@ -202,7 +202,7 @@ Public Class WinsockArray
                         End If
                     End If
                 End If
-                If bTCPDebug Then TCPtsoWriteLine("DataArrival: for socket " & CType(iIndex, String) & " with status " & Winsock.State & " with data " & Replace(sItemData, vbCrLf, " | "))
+                If bTCPDebug Then TCPtsoWriteLine("DataArrival: for socket " & iIndex & " with status " & Winsock.State & " with data " & Replace(sItemData, vbCrLf, " | "))
                 sResponse = oSMTP.DoIt(sItemData, Winsock.RemoteHost)
                 DoSMTPResponse(sResponse)
             End If
@@ -236,7 +236,7 @@ Public Class WinsockArray
 
     Private Function ValidateLogin(ByRef sUserID As String) As Boolean
         Dim iSpace As Short
-        iSpace = CType(InStr(sUserID, " "), Short)
+        iSpace = InStr(sUserID, " ")
         If iSpace > 0 Then
             Return Enc64.Decode64(Mid(sUserID, iSpace + 1)) = Headers.gLoginUserName & ":" & Headers.gLoginPassword
         Else
@@ -247,7 +247,7 @@ Public Class WinsockArray
 
     Public Sub SendComplete()
         Try
-            If bTCPDebug Then TCPtsoWriteLine("SendComplete: for socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+            If bTCPDebug Then TCPtsoWriteLine("SendComplete: for socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
             ' Every completed send restarts the close countdown. A session whose sends keep
             ' finishing within 5 seconds stays open.
             Close()
@@ -259,9 +259,9 @@ Public Class WinsockArray
     Public Sub Close()
         If bTCPDebug Then
             If CloseTimer.Enabled Then
-                TCPtsoWriteLine("CloseCommand ReSent: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+                TCPtsoWriteLine("CloseCommand ReSent: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
             Else
-                TCPtsoWriteLine("CloseCommand Sent: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+                TCPtsoWriteLine("CloseCommand Sent: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
             End If
         End If
 
@@ -296,7 +296,7 @@ Public Class WinsockArray
     Private Sub CloseTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.Timers.ElapsedEventArgs) Handles CloseTimer.Elapsed
         ' Stopping the timer first makes it fire once, since AutoReset would repeat it.
         CloseTimer.Stop()
-        If bTCPDebug Then TCPtsoWriteLine("CloseTimer: socket " & CType(iIndex, String) & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
+        If bTCPDebug Then TCPtsoWriteLine("CloseTimer: socket " & iIndex & ", LastState=" & LastSocketState & ", CurrentState=" & Winsock.State)
         CloseDelayed()
 
     End Sub

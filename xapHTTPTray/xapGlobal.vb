@@ -26,7 +26,7 @@ Module xapGlobal
 
   Public Sub InitXap()
     Dim j As Integer
-    Dim colonCtr As Integer
+    Dim iSlash As Integer
     Try
       gThisComputer = GetThisComputerName()
 
@@ -48,13 +48,13 @@ Module xapGlobal
 
       ' A UNC application path has its share name turned into a drive letter, e.g.
       ' "\\host\d\app\x.exe" becomes "d:\app\x.exe". Paths without "\\" are left as they are.
-      colonCtr = InStr(gAppPath, "\\")
-      If colonCtr > 0 Then
-        colonCtr = InStr((colonCtr + 2), gAppPath, "\")
-        If colonCtr > 0 Then
-          j = InStr((colonCtr + 1), gAppPath, "\")
+      iSlash = InStr(gAppPath, "\\")
+      If iSlash > 0 Then
+        iSlash = InStr((iSlash + 2), gAppPath, "\")
+        If iSlash > 0 Then
+          j = InStr((iSlash + 1), gAppPath, "\")
           If j > 0 Then
-            gAppPath = Mid(gAppPath, colonCtr + 1, j - colonCtr - 1) & ":" & Mid(gAppPath, j)
+            gAppPath = Mid(gAppPath, iSlash + 1, j - iSlash - 1) & ":" & Mid(gAppPath, j)
           End If
         End If
       End If
@@ -91,20 +91,17 @@ Module xapGlobal
   End Sub
 
   Public Function GetThisComputerName() As String
-    Dim theHostName As String
-
-    theHostName = Dns.GetHostName
-    Return theHostName
+    Return Dns.GetHostName
   End Function
 
   Public Sub SendXap(ByRef sTarget As String, ByRef sClass As String, ByRef sSection As String, ByRef sData As String, Optional ByRef sSubaddress As String = "", Optional ByRef sUIDIn As String = "")
-    Dim MsgTarget As String
+    Dim MsgUID As String
     Try
       ' An empty sUIDIn means the message goes out with the global gXapUID.
       If sUIDIn = "" Then
-        MsgTarget = gXapUID
+        MsgUID = gXapUID
       Else
-        MsgTarget = sUIDIn
+        MsgUID = sUIDIn
       End If
       ' Until gXAPReady is true, messages are only queued. The first send after it turns true
       ' sends the queued messages in the order they were added, then sends the current one.
@@ -112,10 +109,8 @@ Module xapGlobal
         If Not XapSendCollection Is Nothing Then
           If XapSendCollection.Count > 0 Then
             Dim aMsg As xapQueuedMessage
-            Dim aQueuedMessage As xapQueuedMessage
             For Each aMsg In XapSendCollection
-              aQueuedMessage = aMsg
-              With aQueuedMessage
+              With aMsg
                 Headers.oXap.SendXap(.MsgTarget, .MsgClass, .MsgSection, .MsgData, .MsgSubAddress, .MsgUID)
               End With
             Next aMsg
@@ -123,7 +118,7 @@ Module xapGlobal
             XapSendCollection = Nothing
           End If
         End If
-        Headers.oXap.SendXap(sTarget, sClass, sSection, sData, sSubaddress, MsgTarget)
+        Headers.oXap.SendXap(sTarget, sClass, sSection, sData, sSubaddress, MsgUID)
       Else
         Dim aMsg As New xapQueuedMessage
         With aMsg
@@ -133,7 +128,7 @@ Module xapGlobal
           .MsgData = sData
           ' The UID is resolved when the message is queued, so a later change to gXapUID does
           ' not affect it.
-          .MsgUID = MsgTarget
+          .MsgUID = MsgUID
           .MsgSubAddress = sSubaddress
         End With
         XapSendCollection.Add(aMsg)
@@ -171,13 +166,9 @@ Module xapGlobal
     ' Sources containing "Debug" (any case) only go to the trace file and are never sent as a
     ' network event.
     If InStr(s1, "Debug", CompareMethod.Text) = 0 Then
-      Dim f4 As String = ""
-      Dim f5 As String = "Homeseer.Event"
-      Dim f6 As String = "Event.Log"
       ' Event fields are name/value pairs with Chr(1) between name and value and Chr(0) between
       ' pairs. The error text is appended to the Data value.
-      Dim f7 As String = "Time" & Chr(1) & Now & Chr(0) & "Type" & Chr(1) & s1 & Chr(0) & "Data" & Chr(1) & s2 & errorMessage
-      SendXap(f4, f5, f6, f7)
+      SendXap("", "Homeseer.Event", "Event.Log", "Time" & Chr(1) & Now & Chr(0) & "Type" & Chr(1) & s1 & Chr(0) & "Data" & Chr(1) & s2 & errorMessage)
     End If
 
   End Sub
@@ -216,22 +207,21 @@ Module xapGlobal
     hsWritelogFileEx(sName, sName2, "")
   End Sub
 
-  Public gPriorDayOfWeek As String = ""
+  Public gPriorDayOfMonth As String = ""
 
   Public Sub InitMessageFile()
     Dim iCount As Integer
     Dim bFoundFile As Boolean
     Dim fspec As String
 
-    ' The trace file is reopened on first use and whenever the day of the month changes. Despite
-    ' its name, gPriorDayOfWeek holds the day of the month (1 to 31).
-    If (Headers.tsoTrace Is Nothing) Or (gPriorDayOfWeek <> Now.Day.ToString) Then
+    ' The trace file is reopened on first use and whenever the day of the month (1 to 31) changes.
+    If (Headers.tsoTrace Is Nothing) Or (gPriorDayOfMonth <> Now.Day.ToString) Then
       iCount = 0
       bFoundFile = False
-      gPriorDayOfWeek = Now.Day.ToString
+      gPriorDayOfMonth = Now.Day.ToString
       Dim path As String = (gHomeseerPath & "\Data")
       CreateFolders(path)
-      fspec = path & "\" & xapAppModule.PLUGIN_NAME & "_" & gPriorDayOfWeek & ".txt"
+      fspec = path & "\" & xapAppModule.PLUGIN_NAME & "_" & gPriorDayOfMonth & ".txt"
       Do Until bFoundFile = True
         If File.Exists(fspec) Then
           ' A same-named file last written over 24 hours ago is left over from an earlier month,
@@ -242,7 +232,7 @@ Module xapGlobal
             bFoundFile = True
           Else
             iCount += 1
-            fspec = path & "\" & xapAppModule.PLUGIN_NAME & "_" & gPriorDayOfWeek & "_" & iCount & ".txt"
+            fspec = path & "\" & xapAppModule.PLUGIN_NAME & "_" & gPriorDayOfMonth & "_" & iCount & ".txt"
           End If
         Else
           bFoundFile = True
