@@ -13,7 +13,6 @@ Module CommPort
     Public WithEvents Timer2 As Timers.Timer
     Public WithEvents SendTimer As Timers.Timer
     Public bClosingCommPort As Boolean
-    Private dummy As Integer
 
     Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Short, ByVal wParam As Short, ByVal lParam As Integer) As Integer
 
@@ -82,8 +81,8 @@ Module CommPort
     ''' quiet for Temp05WaitMilliseconds. Records are not parsed while TemperatureReceive is still
     ''' busy with the previous one.
     ''' </summary>
-    Private Sub OnComm(ByRef x As String, ByRef y As Short)
-        Dim strTemp As String, stx, etx, strValue As Short
+    Private Sub OnComm(ByRef sData As String, ByRef iStatus As Short)
+        Dim strTemp As String, stx, etx, iCrLf As Short
 10:     Try
 20:         With Timer2
 30:             .Enabled = False
@@ -91,23 +90,23 @@ Module CommPort
 50:             .Enabled = True
 60:         End With
 
-100:        strTemp = Replace(x, vbCrLf, vbCrLf & VB6.Format(Now, "hh:mm:ss") & " |  ")
+100:        strTemp = Replace(sData, vbCrLf, vbCrLf & VB6.Format(Now, "hh:mm:ss") & " |  ")
 110:        gEchoText = Right(gEchoText & strTemp, 25000)
-170:        Select Case y
+170:        Select Case iStatus
                 ' Case 2 carries received text. The buffer only grows while under 2000 characters,
                 ' so text that arrives while it is full is dropped. Only one record is taken out
                 ' per arrival, and the rest waits for the next event. Version 5 records end at the
                 ' first CRLF, and 2 characters are consumed. Older records end at CRLF followed by
                 ' the ">" prompt, and 3 characters are consumed. If an earlier CRLF exists, the
                 ' record is the text between it and the prompt. Example: a buffer of CRLF "abc"
-                ' CRLF ">" gives stx = 6 and strValue = 1, so the record is "abc" and the buffer
+                ' CRLF ">" gives stx = 6 and iCrLf = 1, so the record is "abc" and the buffer
                 ' becomes empty.
                 Case 2
 180:                If WDTStringIndex = 1 Then
 190:                    T05WDTCount = T05WDTInterval
 200:                End If
 210:                If Len(CommBuffer) < 2000 Then
-220:                    CommBuffer = CommBuffer & x
+220:                    CommBuffer = CommBuffer & sData
 230:                    If Not BusyServicingInterrupt Then
                             ' look for stx and then etx
 240:                        If Temp05Version5 Then
@@ -118,9 +117,9 @@ Module CommPort
 290:                            etx = 3
 300:                        End If
 310:                        If stx > 0 Then
-320:                            strValue = InStr(1, CommBuffer, vbCrLf)
-330:                            If strValue < stx Then
-340:                                TemperatureReceive(Mid(CommBuffer, strValue + 2, stx - strValue - 2))
+320:                            iCrLf = InStr(1, CommBuffer, vbCrLf)
+330:                            If iCrLf < stx Then
+340:                                TemperatureReceive(Mid(CommBuffer, iCrLf + 2, stx - iCrLf - 2))
 350:                            Else
 360:                                TemperatureReceive(Mid(CommBuffer, 1, stx - 1))
 370:                            End If
@@ -133,7 +132,7 @@ Module CommPort
 430:
                 Case Else
 440:                If DebugLog Then
-450:                    hsWritelogEx("xapmcsTemp0x Debug", "Temp05 Comm Event Code=" & Str(y))
+450:                    hsWritelogEx("xapmcsTemp0x Debug", "Temp05 Comm Event Code=" & Str(iStatus))
 460:                End If
 470:        End Select
         Catch ex As Exception
@@ -160,11 +159,10 @@ Module CommPort
     ''' With the port closed, it tries to reopen the port every minute, provided one is configured.
     ''' </summary>
     Private Sub Timer1_Tick(ByVal sender As Object, ByVal eventArgs As System.EventArgs) Handles Timer1.Elapsed
-        Dim cmd As Boolean = True
         Try
             CheckIP() 'Detect a change in Temp05 IP address.
 370:        If Temp05CommPortOpened Then
-380:            If cmd And Temp05Version5 Then
+380:            If Temp05Version5 Then
 410:                If WDTStringIndex > Len(WDTString) Then WDTStringIndex = 1
 430:                T05WDTCount = T05WDTCount - 1
 440:                If T05WDTCount < 0 Then
@@ -417,7 +415,7 @@ Module CommPort
     Public Sub TemperatureReceiveVersion5(ByRef data As String)
         Dim bReverseLogic As Boolean
         Dim ValueBefore As Single
-        Dim sValue, n, strHomeID As String
+        Dim n, sGust As String
         Dim X As Short
         Dim UIDindex As Integer
         Dim isC As Boolean
@@ -425,7 +423,7 @@ Module CommPort
         Dim strState As String
         Dim limit As Single
         Dim oSensor, tempsensor As Sensor
-        Dim v, tempstr, test, tag5 As String
+        Dim v, tempstr, sKey, tag5 As String
         Dim delimitedStr0x As Object
 
 10:     Try
@@ -515,12 +513,12 @@ Module CommPort
                         ' 90k resistor returns really low values.
 690:                    v = CSng(n) + 226
 700:                End If
-710:                Dim flag As Boolean = False
+710:                Dim bBadReading As Boolean = False
 720:                If n = "185" Then
 730:                    FormatError(v2, "85 degree C reading")
-740:                    flag = True
+740:                    bBadReading = True
 750:                End If
-760:                If Not flag Then
+760:                If Not bBadReading Then
 770:                    If v <> "" Then
 780:                        oSensor.Present = True
                             oSensor.isOn(0) = True
@@ -542,9 +540,9 @@ Module CommPort
                         ' back off at or below 18. ReversePolarity inverts the state, and a change
                         ' is only published when the state differs.
                         If DebugLog Then hsWritelogEx("xapmcsTemp0x Debug", "Received Temp Cal3 ", n)
-860:                    test = v2 & gSensorTypeSuffix(11)
-870:                    GetCalibration(test, 11)
-880:                    tempsensor = SensorDictionary(test)
+860:                    sKey = v2 & gSensorTypeSuffix(11)
+870:                    GetCalibration(sKey, 11)
+880:                    tempsensor = SensorDictionary(sKey)
 890:                    tempsensor.Present = True
 900:                    If tempsensor.Value(0) = "1" Then
 910:                        limit = 0.9 * tempsensor.Calibration(0)
@@ -566,7 +564,7 @@ Module CommPort
 1070:                   End If
 1080:                   If strState <> tempsensor.Value(0) Then
 1090:                       tempsensor.Value(0) = strState
-1100:                       FormatDiscrete(test, 0, (tempsensor.UIDindex))
+1100:                       FormatDiscrete(sKey, 0, (tempsensor.UIDindex))
 1110:                   End If
 1120:                   tempsensor = Nothing
 1130:                   v = Math.Round(CDbl(n), SignificantDigits)
@@ -587,15 +585,15 @@ Module CommPort
 1260:               For X = 0 To UBound(dirTable)
 1270:                   If v = dirTable(X) Then
 1280:                       n = CShort(X * 22.5) ' convert direction to degrees
-1290:                       test = v2 & gSensorTypeSuffix(1)
-1300:                       If GetCalibration(test, 1) Then
-1310:                           n = Calibrate(test, n, 1)
+1290:                       sKey = v2 & gSensorTypeSuffix(1)
+1300:                       If GetCalibration(sKey, 1) Then
+1310:                           n = Calibrate(sKey, n, 1)
 1320:                       End If
-1330:                       oSensor = SensorDictionary(test)
+1330:                       oSensor = SensorDictionary(sKey)
 1340:                       With oSensor
 1350:                           If .Value(0) <> n Then
 1360:                               .Value(0) = n
-1370:                               FormatAnalog(test, 0, .UIDindex)
+1370:                               FormatAnalog(sKey, 0, .UIDindex)
 1380:                           End If
 1390:                           If v <> "" Then
 1400:                               .Present = True
@@ -609,8 +607,8 @@ Module CommPort
 1470:               If Len(v2) < 16 Then
 1480:                   Exit Sub
                     End If
-1500:               strHomeID = v
-1510:               y = InStr(strHomeID, " ")
+1500:               sGust = v
+1510:               y = InStr(sGust, " ")
 1520:               If y > 0 Then
 1530:                   v = Left(v, y - 1)
 1540:               End If
@@ -618,15 +616,15 @@ Module CommPort
 1560:               If MetricWind Then
 1570:                   v = Math.Round(CSng(MakeNumber(v)) * 0.44704)
 1580:               End If
-1590:               test = v2 & gSensorTypeSuffix(2)
-1600:               If GetCalibration(test, 2) Then
-1610:                   v = Calibrate(test, v, 2)
+1590:               sKey = v2 & gSensorTypeSuffix(2)
+1600:               If GetCalibration(sKey, 2) Then
+1610:                   v = Calibrate(sKey, v, 2)
 1620:               End If
-1630:               oSensor = SensorDictionary(test)
+1630:               oSensor = SensorDictionary(sKey)
 1640:               With oSensor
 1650:                   If .Value(0) <> v Then
 1660:                       .Value(0) = v
-1670:                       FormatAnalog(test, 0, .UIDindex)
+1670:                       FormatAnalog(sKey, 0, .UIDindex)
 1680:                   End If
 1690:                   If v <> "" Then
 1700:                       .Present = True
@@ -636,22 +634,22 @@ Module CommPort
                             .isOn(0) = True
 1710:                   End If
 1720:               End With
-1730:               y = InStr(strHomeID, "=")
+1730:               y = InStr(sGust, "=")
 1740:               If y > 0 Then
-1750:                   strHomeID = Trim(Mid$(strHomeID, y + 1))
-1760:                   If IsNumeric(strHomeID) Then
+1750:                   sGust = Trim(Mid$(sGust, y + 1))
+1760:                   If IsNumeric(sGust) Then
 1770:                       If MetricWind Then
-1780:                           strHomeID = Math.Round(CSng(strHomeID) * 0.44704)
+1780:                           sGust = Math.Round(CSng(sGust) * 0.44704)
 1790:                       End If
-1800:                       test = v2 & gSensorTypeSuffix(3)
-1810:                       If GetCalibration(test, 3) Then
-1820:                           strHomeID = Calibrate(test, strHomeID, 3)
+1800:                       sKey = v2 & gSensorTypeSuffix(3)
+1810:                       If GetCalibration(sKey, 3) Then
+1820:                           sGust = Calibrate(sKey, sGust, 3)
 1830:                       End If
-1840:                       oSensor = SensorDictionary(test)
+1840:                       oSensor = SensorDictionary(sKey)
 1850:                       With oSensor
-1860:                           If .Value(0) <> strHomeID Then
-1870:                               .Value(0) = strHomeID
-1880:                               FormatAnalog(test, 0, .UIDindex)
+1860:                           If .Value(0) <> sGust Then
+1870:                               .Value(0) = sGust
+1880:                               FormatAnalog(sKey, 0, .UIDindex)
 1890:                           End If
 1900:                       End With
 1910:                   End If
@@ -679,11 +677,11 @@ Module CommPort
 2130:               If tempstr = "00" Then
 2140:                   v2 = "Internal_ADC__00"
 2150:               End If
-2160:               test = v2 & gSensorTypeSuffix(20)
-2170:               GetCalibration(test, 20)
+2160:               sKey = v2 & gSensorTypeSuffix(20)
+2170:               GetCalibration(sKey, 20)
 2180:               delimitedStr0x = Split(v, "V")
 2190:               If UBound(delimitedStr0x) > 0 Then
-2200:                   oSensor = SensorDictionary(test)
+2200:                   oSensor = SensorDictionary(sKey)
 2210:                   With oSensor
 2220:                       UIDindex = .UIDindex
 2230:                       If v <> "" Then
@@ -697,12 +695,12 @@ Module CommPort
 
 2260:                       If .Value(0) <> CStr(delimitedStr0x(0)) Then
 2270:                           .Value(0) = delimitedStr0x(0)
-2280:                           FormatAnalog(test, 0, UIDindex)
+2280:                           FormatAnalog(sKey, 0, UIDindex)
 2290:                       End If
 2300:                       If tempstr <> "00" Then
 2310:                           If .Value(1) <> CStr(delimitedStr0x(1)) Then
 2320:                               .Value(1) = delimitedStr0x(1)
-2330:                               FormatAnalog(test, 1, UIDindex + 1, "1")
+2330:                               FormatAnalog(sKey, 1, UIDindex + 1, "1")
 2340:                           End If
 2350:                       End If
 2360:                   End With
@@ -716,12 +714,11 @@ Module CommPort
 2440:               Else
 2450:                   iType = 38
 2460:               End If
-2470:               test = v2 & gSensorTypeSuffix(iType)
-2480:               GetCalibration(test, 29)
+2470:               sKey = v2 & gSensorTypeSuffix(iType)
+2480:               GetCalibration(sKey, 29)
 2490:               If iType = 29 Then
 2500:                   n = MakeNumber(v)
-2510:                   ComputeGallon(n, SensorDictionary(test), CShort(T05SampleInterval), sTemp05CommPort)
-2520:                   sValue = ""
+2510:                   ComputeGallon(n, SensorDictionary(sKey), CShort(T05SampleInterval), sTemp05CommPort)
 2530:               Else
 2540:                   n = MakeNumber(v)
 2550:                   If LightningDay <> Day(Now) Then
@@ -729,11 +726,11 @@ Module CommPort
 2570:                       hs.SaveIniSetting("Temp0x", "LightningCount", CStr(n), "xapmcsTemp0x.ini")
 2580:                       LightningCount = n
 2590:                   End If
-2600:                   oSensor = SensorDictionary(test)
+2600:                   oSensor = SensorDictionary(sKey)
 2610:                   With oSensor
 2620:                       If .Value(0) <> v Then
 2630:                           .Value(0) = v
-2640:                           FormatAnalog(test, 0, .UIDindex)
+2640:                           FormatAnalog(sKey, 0, .UIDindex)
 2650:                       End If
 2660:                       If v <> "" Then
 2670:                           .Present = True
@@ -749,9 +746,9 @@ Module CommPort
 2720:               If Len(v2) < 16 Then
 2730:                   Exit Sub
                     End If
-2750:               test = v2 & gSensorTypeSuffix(11)
-2760:               GetCalibration(test, 11)
-2770:               oSensor = SensorDictionary(test)
+2750:               sKey = v2 & gSensorTypeSuffix(11)
+2760:               GetCalibration(sKey, 11)
+2770:               oSensor = SensorDictionary(sKey)
 2780:               With oSensor
 2790:                   bReverseLogic = .ReversePolarity(0)
 2800:                   If InStr(1, v, "on", CompareMethod.Text) > 0 Then
@@ -769,7 +766,7 @@ Module CommPort
 2920:                   End If
 2930:                   If .Value(0) <> strState Then
 2940:                       .Value(0) = strState
-2950:                       FormatDiscrete(test, 0, .UIDindex)
+2950:                       FormatDiscrete(sKey, 0, .UIDindex)
 2960:                   End If
 2970:                   .Present = True
 2980:               End With
@@ -957,7 +954,6 @@ Module CommPort
     ''' wait is held at 6000 ms.
     ''' </summary>
     Public Sub ProcessDIScommand(ByRef data As String)
-        Dim relay, led As Boolean
         Dim delimitedStr As String()
         Dim iFunction As Integer
         Dim v As Integer
@@ -992,12 +988,10 @@ Module CommPort
                             v = g1WIORelayModules * 4
                             sensIndex = 3
                             g1WIORelayModules = g1WIORelayModules + 1
-                            relay = True
                             iFunction = 12
                             If DebugLog Then hsWritelogEx("xapmcsTemp0x Debug", "DIS 1WIO")
                         ElseIf delimitedStr(4) = "L" Then
                             delimitedStr(4) = gSensorTypeSuffix(10)
-                            led = True
                             v = g1WIOLEDModules * 8
                             g1WIOLEDModules = g1WIOLEDModules + 1
                             sensIndex = 7
@@ -1170,8 +1164,8 @@ Module CommPort
     ''' </summary>
     Public Sub TemperatureReceiveVersion4(ByRef data As String)
         Dim tag4 As String, n As String, v2 As String, v As String, ValueBefore As Single, X As Short, y As Short
-        Dim test As String, result As String, sensorKey As String, isC As Boolean, strState As String, strHomeID As String
-        Dim Significant As Integer, limit As Single
+        Dim sItem As String, result As String, sensorKey As String, isC As Boolean, strState As String, strHomeID As String
+        Dim UIDindex As Integer, limit As Single
         Dim delimitedStr0x As Object, tempSensor As Sensor
         Dim oSensor As Sensor
 
@@ -1230,12 +1224,12 @@ Module CommPort
 440:                oSensor = SensorDictionary(v2)
 450:                With oSensor
 460:                    ValueBefore = .Calibration(0)
-470:                    Significant = .UIDindex
+470:                    UIDindex = .UIDindex
 480:                End With
 490:            Else
 500:                oSensor = SensorDictionary(v2)
 510:                ValueBefore = 0
-520:                Significant = oSensor.UIDindex
+520:                UIDindex = oSensor.UIDindex
 530:            End If
 
 540:            If MetricTemp And Not isC Then
@@ -1250,9 +1244,9 @@ Module CommPort
 610:            End If
 
 620:            n = Math.Round(CDbl(MakeNumber(v)), SignificantDigits)
-630:            test = v2 & gSensorTypeSuffix(11) '"_DS2405_On"
-640:            GetCalibration(test, 11)
-650:            tempSensor = SensorDictionary(test)
+630:            sensorKey = v2 & gSensorTypeSuffix(11) '"_DS2405_On"
+640:            GetCalibration(sensorKey, 11)
+650:            tempSensor = SensorDictionary(sensorKey)
 660:            tempSensor.Present = True
 670:            If tempSensor.Value(0) = "1" Then ' if  sensor/relay device is in the on state
 680:                limit = 0.9 * tempSensor.Calibration(0)
@@ -1275,13 +1269,13 @@ Module CommPort
 840:            End If
 850:            If strState <> tempSensor.Value(0) Then
 860:                tempSensor.Value(0) = strState
-870:                FormatDiscrete(test, 0, (tempSensor.UIDindex))
+870:                FormatDiscrete(sensorKey, 0, (tempSensor.UIDindex))
 880:            End If
 890:            tempSensor = Nothing
 
 900:            If oSensor.Value(0) <> n Then
 910:                oSensor.Value(0) = n
-920:                FormatAnalog(v2, 0, Significant)
+920:                FormatAnalog(v2, 0, UIDindex)
 930:            End If
 940:        End If
 
@@ -1316,11 +1310,11 @@ Module CommPort
 1200:       If Left(data, 5) = "=====" Then ' RG Master List mode
 1210:           v = Mid$(data, 6)
 1220:           If InStr(v, ",") <> 0 Then
-1230:               test = Trim(hs.StringItem(v, 1, ",")) ' Wind direction
-1240:               If test <> "???" Then
+1230:               sItem = Trim(hs.StringItem(v, 1, ",")) ' Wind direction
+1240:               If sItem <> "???" Then
 1250:                   result = "0"
 1260:                   For X = 0 To UBound(dirTable)
-1270:                       If test = dirTable(X) Then
+1270:                       If sItem = dirTable(X) Then
 1280:                           result = CShort(X * 22.5) ' convert direction to degrees
 1290:                           sensorKey = v2 & gSensorTypeSuffix(1)
 1300:                           If GetCalibration(sensorKey, 1) Then
@@ -1339,43 +1333,43 @@ Module CommPort
 1430:               Else
 1440:                   FormatError(v2, "??? Response")
 1450:               End If
-1460:               test = hs.StringItem(v, 2, ",") ' Wind Speed
-1470:               If Len(test) > 3 Then
-1480:                   test = Trim(Left(test, Len(test) - 3))
-1490:                   If IsNumeric(test) Then
+1460:               sItem = hs.StringItem(v, 2, ",") ' Wind Speed
+1470:               If Len(sItem) > 3 Then
+1480:                   sItem = Trim(Left(sItem, Len(sItem) - 3))
+1490:                   If IsNumeric(sItem) Then
 1500:                       If MetricWind Then
-1510:                           test = Math.Round(CSng(MakeNumber(test)) * 0.44704)
+1510:                           sItem = Math.Round(CSng(MakeNumber(sItem)) * 0.44704)
 1520:                       End If
 1530:                       sensorKey = v2 & gSensorTypeSuffix(2)
 1540:                       If GetCalibration(sensorKey, 2) Then
-1550:                           test = Calibrate(sensorKey, test, 2)
+1550:                           sItem = Calibrate(sensorKey, sItem, 2)
 1560:                       End If
 1570:                       oSensor = SensorDictionary(sensorKey)
 1580:                       With oSensor
-1590:                           If .Value(0) <> test Then
-1600:                               .Value(0) = test
+1590:                           If .Value(0) <> sItem Then
+1600:                               .Value(0) = sItem
 1610:                               FormatAnalog(sensorKey, 0, .UIDindex)
 1620:                           End If
 1630:                       End With
 1640:                   End If
 1650:               Else
-1660:                   test = "0"
+1660:                   sItem = "0"
 1670:               End If
-1680:               test = hs.StringItem(v, 3, ",") ' Wind Gust
-1690:               If Len(test) > 3 Then
-1700:                   test = Trim(Left(test, Len(test) - 3))
-1710:                   If IsNumeric(test) Then
+1680:               sItem = hs.StringItem(v, 3, ",") ' Wind Gust
+1690:               If Len(sItem) > 3 Then
+1700:                   sItem = Trim(Left(sItem, Len(sItem) - 3))
+1710:                   If IsNumeric(sItem) Then
 1720:                       If MetricWind Then
-1730:                           test = Math.Round(CSng(test) * 0.44704)
+1730:                           sItem = Math.Round(CSng(sItem) * 0.44704)
 1740:                       End If
 1750:                       sensorKey = v2 & gSensorTypeSuffix(3)
 1760:                       If GetCalibration(sensorKey, 3) Then
-1770:                           test = Calibrate(sensorKey, test, 3)
+1770:                           sItem = Calibrate(sensorKey, sItem, 3)
 1780:                       End If
 1790:                       oSensor = SensorDictionary(sensorKey)
 1800:                       With oSensor
-1810:                           If .Value(0) <> test Then
-1820:                               .Value(0) = test
+1810:                           If .Value(0) <> sItem Then
+1820:                               .Value(0) = sItem
 1830:                               FormatAnalog(sensorKey, 0, .UIDindex)
 1840:                           End If
 1850:                       End With
@@ -1562,112 +1556,110 @@ Module CommPort
         ' month, 5 the previous count, 6 the time of that count, and 7 the count at the start of
         ' the day. Today's total is the current count minus field 7, or 0 if the counter went
         ' backwards.
-        Dim Instantitem0, rain_history, lastValue, DayH, dbl6, strPrior, strDrainRate, Strsavevalue, historyString, HistorySensorCode As String
+        Dim sHistory, lastValue, DayH, sField, strPrior, strDrainRate, Strsavevalue, sHistoryKey As String
         ' Rate = change since the previous count / seconds × 3600, multiplied by 24 for rain to
         ' give a daily rate. It is then smoothed as 0.9 × old + 0.1 × new and clamped at 0.
         ' Example: 10 counts in 300 s gives 120 per hour, and with an old rate of 100 the stored
         ' rate is 102. A missing previous time is taken as three sample intervals ago.
-        Dim KeyDD, RateofUse, RateofUseinMetric, lastAbsoluteCount, SecondsInterval, strValue4 As Single
+        Dim currentCount, dayStartCount, rateOfUse, lastRate, SecondsInterval, rateInUnits As Single
         ' On a new day, field 7 is replaced by the current count. The total already computed above
         ' still used the old start count. Rain counts are in 1/100 inch, converted with 0.254 to
         ' mm or 0.01 to inches. Gallons are multiplied by 4.544 for litres.
-        Dim dateH As Date, SecondsDD As Short, tempSensorIndex As Integer
+        Dim lastCountTime As Date, i As Short, tempSensorIndex As Integer
 
 10:     Try
 20:         With oSensor
-30:             HistorySensorCode = .SerialNumber
 40:             tempSensorIndex = .UIDindex
 50:         End With
 
 60:         If sensorType = 4 Then    ' if its a rain sensor
-70:             historyString = "rain_history"
+70:             sHistoryKey = "rain_history"
 80:         Else
-90:             historyString = "gallon_history"
+90:             sHistoryKey = "gallon_history"
 100:        End If
 
-110:        Instantitem0 = AbsoluteCount
-120:        rain_history = Replace(hs.GetINISetting("Temp0x", historyString, "0,1/1/2000,0,1/1/2000,0,1/1/2000,0", "xapmcsTemp0x.ini"), """", "")
-130:        lastValue = hs.StringItem(rain_history, 7, ",")
-140:        If IsNumeric(Instantitem0) Then
-150:            KeyDD = CSng(Instantitem0)
+120:        sHistory = Replace(hs.GetINISetting("Temp0x", sHistoryKey, "0,1/1/2000,0,1/1/2000,0,1/1/2000,0", "xapmcsTemp0x.ini"), """", "")
+130:        lastValue = hs.StringItem(sHistory, 7, ",")
+140:        If IsNumeric(AbsoluteCount) Then
+150:            currentCount = CSng(AbsoluteCount)
 160:            If Not IsNumeric(lastValue) Then
-170:                lastValue = Instantitem0
-180:                dbl6 = ""
-190:                For SecondsDD = 1 To 6
-200:                    dbl6 = dbl6 & hs.StringItem(rain_history, SecondsDD, ",") & ","
+170:                lastValue = AbsoluteCount
+180:                sField = ""
+190:                For i = 1 To 6
+200:                    sField = sField & hs.StringItem(sHistory, i, ",") & ","
 210:                Next
-220:                dbl6 = dbl6 & Instantitem0 & "," & Instantitem0
-230:                rain_history = dbl6
+220:                sField = sField & AbsoluteCount & "," & AbsoluteCount
+230:                sHistory = sField
 240:            End If
 
-250:            RateofUse = CSng(lastValue)
-260:            If KeyDD < RateofUse Then
+250:            dayStartCount = CSng(lastValue)
+260:            If currentCount < dayStartCount Then
 270:                lastValue = "0"
 280:            Else
-290:                lastValue = CStr(Math.Round(KeyDD - RateofUse, 2))
+290:                lastValue = CStr(Math.Round(currentCount - dayStartCount, 2))
 300:            End If
 
-310:            DayH = hs.StringItem(rain_history, 4, ",")
+310:            DayH = hs.StringItem(sHistory, 4, ",")
 320:            If DayH <> CStr(Day(Now)) Then
 330:                DayH = Day(Now)
-340:                SecondsDD = InStrRev(rain_history, ",")
-350:                If SecondsDD > 0 Then
-360:                    rain_history = Left(rain_history, SecondsDD) & Instantitem0
+340:                i = InStrRev(sHistory, ",")
+350:                If i > 0 Then
+360:                    sHistory = Left(sHistory, i) & AbsoluteCount
 370:                End If
 380:            End If
 
-390:            strPrior = hs.StringItem(rain_history, 5, ",")
+390:            strPrior = hs.StringItem(sHistory, 5, ",")
 400:            If Not IsNumeric(strPrior) Then
-410:                strPrior = Instantitem0
+410:                strPrior = AbsoluteCount
 420:            End If
-430:            If Not IsDate(hs.StringItem(rain_history, 6, ",")) Then
-440:                dateH = DateAdd(DateInterval.Minute, SampleInterval * -3, Now())
+430:            If Not IsDate(hs.StringItem(sHistory, 6, ",")) Then
+440:                lastCountTime = DateAdd(DateInterval.Minute, SampleInterval * -3, Now())
 450:            Else
-460:                dateH = hs.StringItem(rain_history, 6, ",")
+460:                lastCountTime = hs.StringItem(sHistory, 6, ",")
 470:            End If
 
-480:            dbl6 = hs.StringItem(rain_history, 3, ",")
-490:            If IsNumeric(dbl6) Then
-500:                lastAbsoluteCount = CSng(dbl6)
+480:            sField = hs.StringItem(sHistory, 3, ",")
+490:            If IsNumeric(sField) Then
+500:                lastRate = CSng(sField)
 510:            Else
-520:                lastAbsoluteCount = 0
+520:                lastRate = 0
 530:            End If
-540:            SecondsInterval = DateDiff(DateInterval.Second, dateH, Now)
+540:            SecondsInterval = DateDiff(DateInterval.Second, lastCountTime, Now)
 
 550:            If DebugLog Then
-560:                hsWritelogEx("xapmcsTemp0x Debug", "Water Counter=" & Instantitem0 & ", Prior Counter=" & strPrior & ", Interval=" & SecondsInterval & " seconds")
+560:                hsWritelogEx("xapmcsTemp0x Debug", "Water Counter=" & AbsoluteCount & ", Prior Counter=" & strPrior & ", Interval=" & SecondsInterval & " seconds")
 570:            End If
 
-580:            RateofUseinMetric = (KeyDD - CSng(strPrior)) / SecondsInterval * 60 * 60    'convert to gallons per hour or litres
+580:            rateOfUse = (currentCount - CSng(strPrior)) / SecondsInterval * 60 * 60    'convert to gallons per hour or litres
 590:            If sensorType = 4 Then    ' if its a rain sensor
-600:                RateofUseinMetric = RateofUseinMetric * 24    'rain per day rate of use
+600:                rateOfUse = rateOfUse * 24    'rain per day rateOfUse of use
 610:            End If
-620:            RateofUseinMetric = lastAbsoluteCount * 0.9 + RateofUseinMetric * 0.1
-630:            If RateofUseinMetric < 0 Then
-640:                RateofUseinMetric = 0
+620:            rateOfUse = lastRate * 0.9 + rateOfUse * 0.1
+630:            If rateOfUse < 0 Then
+640:                rateOfUse = 0
 650:            End If
 
-660:            Strsavevalue = ",," & CStr(RateofUseinMetric) & "," & DayH & "," & Instantitem0 & "," & Now & "," & hs.StringItem(rain_history, 7, ",")
-670:            hs.SaveIniSetting("Temp0x", historyString, Strsavevalue, "xapmcsTemp0x.ini")
+660:            Strsavevalue = ",," & CStr(rateOfUse) & "," & DayH & "," & AbsoluteCount & "," & Now & "," & hs.StringItem(sHistory, 7, ",")
+670:            hs.SaveIniSetting("Temp0x", sHistoryKey, Strsavevalue, "xapmcsTemp0x.ini")
 
                 ' now make the Instantaneous values
 680:            If sensorType = 4 Then    ' if its a rain sensor
 690:                If MetricRain Then
 700:                    lastValue = CStr(Math.Round(CSng(MakeNumber(lastValue)) * 0.254, 2))    ' convert 1/100th inches rain to mm
-710:                    strValue4 = RateofUseinMetric * 0.254
+710:                    rateInUnits = rateOfUse * 0.254
 720:                Else
 730:                    lastValue = CStr(Math.Round(CSng(MakeNumber(lastValue)) * 0.01, 2))    ' convert 1/100th inches rain to inches
-740:                    strValue4 = RateofUseinMetric * 0.01
+740:                    rateInUnits = rateOfUse * 0.01
 750:                End If
 760:            Else
 770:                If MetricRain Then    ' convert gallons to litres
 780:                    lastValue = CStr(Math.Round(CSng(MakeNumber(lastValue)) * 4.544, 2))
-790:                    strValue4 = RateofUseinMetric * 4.544
+790:                    rateInUnits = rateOfUse * 4.544
                     Else
-                        strValue4 = RateofUseinMetric
+                        rateInUnits = rateOfUse
 800:                End If
 810:            End If
-820:            strDrainRate = Math.Round(strValue4, 2)
+820:            strDrainRate = Math.Round(rateInUnits, 2)
 
 830:            With oSensor
 840:                If .Value(0) <> lastValue Then
