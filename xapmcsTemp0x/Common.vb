@@ -44,7 +44,7 @@ Module Common
     Public SlowWeight As Single
     Public FastWeight As Single
     Public gDisplayKey As Boolean
-    Public gHTTPPort As String = "8015"
+    Public gHTTPPort As String = PLUGIN_HTTP_PORT
     Public gHSHeader As Boolean
     Public gFooterTitle As Boolean
     Public gExcludeBanner As Boolean

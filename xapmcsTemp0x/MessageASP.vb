@@ -324,8 +324,6 @@ Module MessageASP
 
         Const cProcName As String = "ControlPulldown"
         Dim iStep As Integer
-        Dim sProgram As String
-        Dim sError As String
 
         Try
 
@@ -369,9 +367,7 @@ Module MessageASP
 
         Catch excep As Exception
             iStep = 220
-            sProgram = cProcName
-            sError = excep.Message
-            hsWritelogEx("xapmcsTemp0x", sProgram, sError)
+            hsWritelogEx("xapmcsTemp0x", cProcName, excep.Message)
             ControlPulldown = ""
 
         End Try

@@ -210,7 +210,7 @@ Module StatusASP
 
       ' Now filter by show rejected
 1260: If gShowRejected = False Then
-1270:   sAccept = ("Accept<>" & CStr(2))
+1270:   sAccept = ("Accept<>2")
 1280: Else
 1290:   sAccept = ("")
 1300: End If
@@ -297,30 +297,27 @@ Module StatusASP
 
   Private Sub AddSerialComm(ByRef fs As FastString)
     Try
-      Dim f1 As FastString
       Dim tl As String
-20:   f1 = fs
       ' Serial Comm
-30:   f1.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f1.Add(hs.FormatCell("Serial Comm", "TABLEHEADER", "2", "Center"))
-50:   f1.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Serial Comm", "TABLEHEADER", "2", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
-70:   f1.Add(hs.FormatCell("Comm/TCP Port&nbsp;<input type='text'  size='60' name='temp05commport' value='" _
+70:   fs.Add(hs.FormatCell("Comm/TCP Port&nbsp;<input type='text'  size='60' name='temp05commport' value='" _
                            & HtmlAttribute(GetINISetting("Temp0x", "temp05commport", "", "xapmcsTemp0x.ini")) & "'>" _
                 , tl, "2", "Center"))
-      f1.Add("</tr><tr>")
-80:   f1.Add(hs.FormatCell("Sample Interval&nbsp;<input type='text'  size='3' name='t05sampleinterval' value='" _
+      fs.Add("</tr><tr>")
+80:   fs.Add(hs.FormatCell("Sample Interval&nbsp;<input type='text'  size='3' name='t05sampleinterval' value='" _
                            & HtmlAttribute(GetINISetting("Temp0x", "t05sampleinterval", "1", "xapmcsTemp0x.ini")) & "'>&nbsp;mins" _
                            , tl, "1", "Center"))
 
 
-90:   f1.Add(hs.FormatCell("WDT String&nbsp;<input type='text'  size='5' name='wdtstring' value='" _
+90:   fs.Add(hs.FormatCell("WDT String&nbsp;<input type='text'  size='5' name='wdtstring' value='" _
                            & HtmlAttribute(GetINISetting("Temp0x", "wdtstring", "", "xapmcsTemp0x.ini")) & "'>" _
                            , tl, "1", "Center"))
 
-100:  f1.Add("</tr>")
-110:  f1.Add("</table>")
-120:  f1 = Nothing
+100:  fs.Add("</tr>")
+110:  fs.Add("</table>")
 
     Catch ex As Exception
 140:  hsWritelogEx("xapmcsTemp0x", "AddSerialComm", ex.Message)
@@ -329,15 +326,13 @@ Module StatusASP
 
   Private Sub AddHardwareConfiguration(ByRef fs As FastString)
     Try
-      Dim f1 As FastString
       Dim tl As String
       Dim sNC As String
       Dim sYC As String
-20:   f1 = fs
       ' Hardware Configuration
-30:   f1.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f1.Add(hs.FormatCell("Hardware Configuration", "TABLEHEADER", "2", "Center"))
-50:   f1.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Hardware Configuration", "TABLEHEADER", "2", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 70:   If ToBoolean(GetINISetting("Temp0x", "Temp05Version5", "1", "xapmcsTemp0x.ini")) = True Then
 80:     sNC = ""
@@ -346,7 +341,7 @@ Module StatusASP
 110:    sNC = " checked"
 120:    sYC = ""
 130:  End If
-140:  f1.Add(hs.FormatCell("Temp05 V4&nbsp;<input type='radio' value='0' name='Temp05Version5'" & sNC & ">" _
+140:  fs.Add(hs.FormatCell("Temp05 V4&nbsp;<input type='radio' value='0' name='Temp05Version5'" & sNC & ">" _
                                   & "&nbsp;&nbsp;Temp05 V5/Temp08&nbsp;<input type='radio' value='1' name='Temp05Version5'" & sYC & ">" _
                               , tl, "1", "Center"))
 
@@ -357,13 +352,12 @@ Module StatusASP
 190:    sNC = " checked"
 200:    sYC = ""
 210:  End If
-220:  f1.Add(hs.FormatCell("Early Wind (Switches)&nbsp;<input type='radio' value='1' name='VersionAfter416AndUsingV1'" & sNC & ">" _
+220:  fs.Add(hs.FormatCell("Early Wind (Switches)&nbsp;<input type='radio' value='1' name='VersionAfter416AndUsingV1'" & sNC & ">" _
                                   & "&nbsp;&nbsp;Later Wind (A/D)&nbsp;<input type='radio' value='0' name='VersionAfter416AndUsingV1'" & sYC & ">" _
                               , tl, "1", "Center"))
 
-230:  f1.Add("</tr>")
-240:  f1.Add("</table>")
-250:  f1 = Nothing
+230:  fs.Add("</tr>")
+240:  fs.Add("</table>")
 
     Catch ex As Exception
 270:  hsWritelogEx("xapmcsTemp0x", "AddHardwareConfiguration", ex.Message)
@@ -371,30 +365,27 @@ Module StatusASP
   End Sub
   Private Sub AddRelay05(ByRef fs As FastString)
     Try
-      Dim f1 As FastString
       Dim tl As String
-20:   f1 = fs
       ' Relay05
-30:   f1.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f1.Add(hs.FormatCell("Relay05", "TABLEHEADER", "2", "Center"))
-50:   f1.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Relay05", "TABLEHEADER", "2", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 
-70:   f1.Add(hs.FormatCell("Relay05 is Connected<input type='checkbox' name='userrelay05' value='1'" & _
+70:   fs.Add(hs.FormatCell("Relay05 is Connected<input type='checkbox' name='userrelay05' value='1'" & _
                             IsChecked(GetINISetting("Temp0x", "userrelay05", "", "xapmcsTemp0x.ini")) & _
                           ">" _
                            , tl, "1", "Center"))
 
-80:   f1.Add(hs.FormatCell("Relay Command Delay&nbsp;<input type='text'  size='3' name='RelayCommandDelay' value='" _
+80:   fs.Add(hs.FormatCell("Relay Command Delay&nbsp;<input type='text'  size='3' name='RelayCommandDelay' value='" _
                             & HtmlAttribute(GetINISetting("Temp0x", "RelayCommandDelay", "", "xapmcsTemp0x.ini")) & "'>" _
                             , tl, "1", "Center"))
 
-90:   f1.Add("</tr><tr>")
+90:   fs.Add("</tr><tr>")
 
 
-100:  f1.Add("</tr>")
-110:  f1.Add("</table>")
-120:  f1 = Nothing
+100:  fs.Add("</tr>")
+110:  fs.Add("</table>")
 
     Catch ex As Exception
 140:  hsWritelogEx("xapmcsTemp0x", "AddRelay05", ex.Message)
@@ -403,15 +394,13 @@ Module StatusASP
 
   Private Sub AddUnitsofMeasure(ByRef fs As FastString)
     Try
-      Dim f1 As FastString
       Dim tl As String
       Dim sNC As String
       Dim sYC As String
-20:   f1 = fs
       ' Units of Measure
-30:   f1.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f1.Add(hs.FormatCell("Units of Measure", "TABLEHEADER", "3", "Center"))
-50:   f1.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Units of Measure", "TABLEHEADER", "3", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 
 70:   If ToBoolean(GetINISetting("Temp0x", "metricintemp", "", "xapmcsTemp0x.ini")) = True Then
@@ -421,7 +410,7 @@ Module StatusASP
 110:    sNC = " checked"
 120:    sYC = ""
 130:  End If
-140:  f1.Add(hs.FormatCell("In from Temp0x&nbsp;<input type='radio' value='0' name='metricintemp'" & sNC & ">&nbsp;F&nbsp;&nbsp;" _
+140:  fs.Add(hs.FormatCell("In from Temp0x&nbsp;<input type='radio' value='0' name='metricintemp'" & sNC & ">&nbsp;F&nbsp;&nbsp;" _
                            & "<input type='radio' value='1' name='metricintemp'" & sYC & ">&nbsp;C" _
                          , tl, "1", "Right"))
 
@@ -432,7 +421,7 @@ Module StatusASP
 190:    sNC = " checked"
 200:    sYC = ""
 210:  End If
-220:  f1.Add(hs.FormatCell("Temperature&nbsp;<input type='radio' value='0' name='metrictemp'" & sNC & ">&nbsp;F&nbsp;&nbsp;" _
+220:  fs.Add(hs.FormatCell("Temperature&nbsp;<input type='radio' value='0' name='metrictemp'" & sNC & ">&nbsp;F&nbsp;&nbsp;" _
                            & "<input type='radio' value='1' name='metrictemp'" & sYC & ">&nbsp;C" _
                          , tl, "1", "Center"))
 
@@ -444,11 +433,11 @@ Module StatusASP
 270:    sNC = " checked"
 280:    sYC = ""
 290:  End If
-300:  f1.Add(hs.FormatCell("Pressure&nbsp;<input type='radio' value='0' name='metricbaro'" & sNC & ">&nbsp;inHg&nbsp;&nbsp;" _
+300:  fs.Add(hs.FormatCell("Pressure&nbsp;<input type='radio' value='0' name='metricbaro'" & sNC & ">&nbsp;inHg&nbsp;&nbsp;" _
                            & "<input type='radio' value='1' name='metricbaro'" & sYC & ">&nbsp;kpa " _
                          , tl, "1", "Center"))
 
-310:  f1.Add("</tr><tr>")
+310:  fs.Add("</tr><tr>")
 320:  If ToBoolean(GetINISetting("Temp0x", "metricrain", "", "xapmcsTemp0x.ini")) = True Then
 330:    sNC = ""
 340:    sYC = " checked"
@@ -456,7 +445,7 @@ Module StatusASP
 360:    sNC = " checked"
 370:    sYC = ""
 380:  End If
-390:  f1.Add(hs.FormatCell("Rainfall&nbsp;<input type='radio' value='0' name='metricrain'" & sNC & ">&nbsp;in&nbsp;&nbsp;" _
+390:  fs.Add(hs.FormatCell("Rainfall&nbsp;<input type='radio' value='0' name='metricrain'" & sNC & ">&nbsp;in&nbsp;&nbsp;" _
                            & "<input type='radio' value='1' name='metricrain'" & sYC & ">&nbsp;mm" _
                          , tl, "1", "Center"))
 
@@ -468,16 +457,15 @@ Module StatusASP
 440:    sNC = " checked"
 450:    sYC = ""
 460:  End If
-470:  f1.Add(hs.FormatCell("Windspeed&nbsp;<input type='radio' value='0' name='metricwind'" & sNC & ">&nbsp;mph&nbsp;&nbsp;" _
+470:  fs.Add(hs.FormatCell("Windspeed&nbsp;<input type='radio' value='0' name='metricwind'" & sNC & ">&nbsp;mph&nbsp;&nbsp;" _
                            & "<input type='radio' value='1' name='metricwind'" & sYC & ">&nbsp;kph" _
                          , tl, "1", "Center"))
-480:  f1.Add(hs.FormatCell("Decimal Character&nbsp;<input type='text'  size='1' name='decimalcharacter' value='" _
+480:  fs.Add(hs.FormatCell("Decimal Character&nbsp;<input type='text'  size='1' name='decimalcharacter' value='" _
                             & HtmlAttribute(GetINISetting("Temp0x", "decimalcharacter", ".", "xapmcsTemp0x.ini")) & "'>" _
                           , tl, "1", "Center"))
 
-490:  f1.Add("</tr>")
-500:  f1.Add("</table>")
-510:  f1 = Nothing
+490:  fs.Add("</tr>")
+500:  fs.Add("</table>")
 
     Catch ex As Exception
 530:  hsWritelogEx("xapmcsTemp0x", "AddUnitsofMeasure", ex.Message)
@@ -485,14 +473,12 @@ Module StatusASP
   End Sub
   Private Sub AddFormatting(ByRef fs As FastString)
     Try
-      Dim f1 As FastString
       Dim tl As String
       Dim sL As String
-20:   f1 = fs
       ' Formatting
-30:   f1.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f1.Add(hs.FormatCell("Formatting", "TABLEHEADER", "3", "Center"))
-50:   f1.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Formatting", "TABLEHEADER", "3", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 
 70:   If ToBoolean(GetINISetting("Temp0x", "ShowIcons", "1", "xapmcsTemp0x.ini")) = True Then
@@ -500,24 +486,24 @@ Module StatusASP
 90:   Else
 100:    sL = ""
 110:  End If
-120:  f1.Add(hs.FormatCell("Show Icons&nbsp;<input type='checkbox'" & sL & " name='ShowIcons' value='1'>", tl, "1", "Center"))
+120:  fs.Add(hs.FormatCell("Show Icons&nbsp;<input type='checkbox'" & sL & " name='ShowIcons' value='1'>", tl, "1", "Center"))
 
-130:  f1.Add(hs.FormatCell("Style Sheet&nbsp;<input type='text'  size='20' name='StyleSheet' value='" _
+130:  fs.Add(hs.FormatCell("Style Sheet&nbsp;<input type='text'  size='20' name='StyleSheet' value='" _
        & HtmlAttribute(GetINISetting("Temp0x", "StyleSheet", "StyleNoBody.css", _
        "xapmcsTemp0x.ini")) & "'>", tl, "1", "Center"))
-140:  f1.Add(hs.FormatCell("Background&nbsp;<input type='text'  size='8' name='Background' value='" _
+140:  fs.Add(hs.FormatCell("Background&nbsp;<input type='text'  size='8' name='Background' value='" _
                            & HtmlAttribute(GetINISetting("Temp0x", "Background", "Black", "xapmcsTemp0x.ini")) & "'>", _
                            tl, "1", "Center"))
-150:  f1.Add("</tr><tr>")
+150:  fs.Add("</tr><tr>")
 160:  If ToBoolean(GetINISetting("Temp0x", "ShowRejected", "1", "xapmcsTemp0x.ini")) = True Then
 170:    sL = " checked"
 180:  Else
 190:    sL = ""
 200:  End If
-210:  f1.Add(hs.FormatCell("Show Rejected&nbsp;<input type='checkbox'" & sL & " name='ShowRejected' value='1'>", tl, "1", "Center"))
+210:  fs.Add(hs.FormatCell("Show Rejected&nbsp;<input type='checkbox'" & sL & " name='ShowRejected' value='1'>", tl, "1", "Center"))
 
 
-220:  f1.Add(hs.FormatCell("SignificantDigits&nbsp;<input type='text'  size='2' name='SignificantDigits' value='" _
+220:  fs.Add(hs.FormatCell("SignificantDigits&nbsp;<input type='text'  size='2' name='SignificantDigits' value='" _
                            & HtmlAttribute(GetINISetting("Temp0x", "SignificantDigits", "1", "xapmcsTemp0x.ini")) & "'>", _
                            tl, "1", "Center"))
 
@@ -527,10 +513,9 @@ Module StatusASP
 260:    sL = ""
 270:  End If
 
-280:  f1.Add(hs.FormatCell("Debug&nbsp;<input type='checkbox'" & sL & " name='DebugLog' value='1'>", tl, "1", "Center"))
+280:  fs.Add(hs.FormatCell("Debug&nbsp;<input type='checkbox'" & sL & " name='DebugLog' value='1'>", tl, "1", "Center"))
 
-290:  f1.Add("</tr></table>")
-300:  f1 = Nothing
+290:  fs.Add("</tr></table>")
 
     Catch ex As Exception
 320:  hsWritelogEx("xapmcsTemp0x", "AddFormatting", ex.Message)
@@ -539,28 +524,25 @@ Module StatusASP
 
   Private Sub AddHumidity(ByRef fs As FastString)
     Try
-      Dim f2 As FastString
       Dim tl As String
-20:   f2 = fs
       ' Humidity
-30:   f2.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f2.Add(hs.FormatCell("Humidity", "TABLEHEADER", "2", "Center"))
-50:   f2.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Humidity", "TABLEHEADER", "2", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 
-70:   f2.Add(hs.FormatCell("Minimum Humidity&nbsp;<input type='text'  size='4' name='minimumhumidity' value='" _
+70:   fs.Add(hs.FormatCell("Minimum Humidity&nbsp;<input type='text'  size='4' name='minimumhumidity' value='" _
                             & HtmlAttribute(GetINISetting("Temp0x", "minimumhumidity", "", "xapmcsTemp0x.ini")) & "'>" _
                            , tl, "1", "Center"))
 
-80:   f2.Add(hs.FormatCell("Limit Humidity to 100%&nbsp;<input type='checkbox' name='limithumidity' value='1'" & _
+80:   fs.Add(hs.FormatCell("Limit Humidity to 100%&nbsp;<input type='checkbox' name='limithumidity' value='1'" & _
                            IsChecked(GetINISetting("Temp0x", "limithumidity", "", "xapmcsTemp0x.ini")) & _
                          ">" _
                          , tl, "1", "Center"))
 
 
-90:   f2.Add("</tr>")
-100:  f2.Add("</table>")
-110:  f2 = Nothing
+90:   fs.Add("</tr>")
+100:  fs.Add("</table>")
 
     Catch ex As Exception
 130:  hsWritelogEx("xapmcsTemp0x", "AddHumidity", ex.Message)
@@ -569,26 +551,23 @@ Module StatusASP
 
   Private Sub AddBarometricPressure(ByRef fs As FastString)
     Try
-      Dim f2 As FastString
       Dim tl As String
-20:   f2 = fs
       'BarometricPressure
-30:   f2.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f2.Add(hs.FormatCell("Barometric Pressure", "TABLEHEADER", "2", "Center"))
-50:   f2.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Barometric Pressure", "TABLEHEADER", "2", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
 
-70:   f2.Add(hs.FormatCell("Slow Weight&nbsp;<input type='text'  size='3' name='slowweight' value='" _
+70:   fs.Add(hs.FormatCell("Slow Weight&nbsp;<input type='text'  size='3' name='slowweight' value='" _
                        & HtmlAttribute(GetINISetting("Temp0x", "slowweight", "", "xapmcsTemp0x.ini")) & "'>" _
                        , tl, "1", "Center"))
 
-80:   f2.Add(hs.FormatCell("Fast Weight&nbsp;<input type='text'  size='3' name='fastweight' value='" _
+80:   fs.Add(hs.FormatCell("Fast Weight&nbsp;<input type='text'  size='3' name='fastweight' value='" _
                        & HtmlAttribute(GetINISetting("Temp0x", "fastweight", "", "xapmcsTemp0x.ini")) & "'>" _
                        , tl, "1", "Center"))
 
-90:   f2.Add("</tr>")
-100:  f2.Add("</table>")
-110:  f2 = Nothing
+90:   fs.Add("</tr>")
+100:  fs.Add("</table>")
 
     Catch ex As Exception
 130:  hsWritelogEx("xapmcsTemp0x", "AddBarometricPressure", ex.Message)
@@ -597,16 +576,14 @@ Module StatusASP
 
   Private Sub AddxAP(ByRef fs As FastString)
     Try
-      Dim f3 As FastString
       Dim tl As String
-20:   f3 = fs
       ' xAP
-30:   f3.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f3.Add(hs.FormatCell("xAP / HTTP", "TABLEHEADER", "3", "Center"))
-50:   f3.Add("</tr><tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("xAP / HTTP", "TABLEHEADER", "3", "Center"))
+50:   fs.Add("</tr><tr>")
 60:   tl = "TABLEROWODD"
 
-70:   f3.Add(hs.FormatCell("Include DisplayText Key&nbsp;<input type='checkbox' name='displaykey' value='1'" & _
+70:   fs.Add(hs.FormatCell("Include DisplayText Key&nbsp;<input type='checkbox' name='displaykey' value='1'" & _
                            IsChecked(GetINISetting("Temp0x", "displaykey", "", "xapmcsTemp0x.ini")) & _
                            ">" _
                            , tl, "1", "Center"))
@@ -614,19 +591,18 @@ Module StatusASP
 80:
 90:
 100:
-110:  f3.Add(hs.FormatCell("UID&nbsp;<input type='text'  size='10' name='uid' value='" _
-       & HtmlAttribute(GetINISetting("Temp0x", "uid", "FF.0007", "xapmcsTemp0x.ini")) & "'>", _
+110:  fs.Add(hs.FormatCell("UID&nbsp;<input type='text'  size='10' name='uid' value='" _
+       & HtmlAttribute(GetINISetting("Temp0x", "uid", PLUGIN_XAP_UID, "xapmcsTemp0x.ini")) & "'>", _
                         tl, "1", "Center"))
 
 
 120:
-130:  f3.Add(hs.FormatCell("HTTP Port&nbsp;<input type='text'  size='10' name='httpport' value='" _
-       & HtmlAttribute(GetINISetting("Temp0x", "HTTPPort", "8015", "xapmcsTemp0x.ini")) & "'>", _
+130:  fs.Add(hs.FormatCell("HTTP Port&nbsp;<input type='text'  size='10' name='httpport' value='" _
+       & HtmlAttribute(GetINISetting("Temp0x", "HTTPPort", PLUGIN_HTTP_PORT, "xapmcsTemp0x.ini")) & "'>", _
                         tl, "1", "Center"))
 
-140:  f3.Add("</tr>")
-150:  f3.Add("</table>")
-160:  f3 = Nothing
+140:  fs.Add("</tr>")
+150:  fs.Add("</table>")
 
     Catch ex As Exception
 180:  hsWritelogEx("xapmcsTemp0x", "AddxAP", ex.Message)
@@ -635,20 +611,17 @@ Module StatusASP
 
   Private Sub AddQuery(ByRef fs As FastString)
     Try
-      Dim f3 As FastString
       Dim tl As String
-20:   f3 = fs
       ' Query
-30:   f3.Add("<br><Table width='600' border='5' frame='box'><tr>")
-40:   f3.Add(hs.FormatCell("Query Devices", "TABLEHEADER", "3", "Center"))
-50:   f3.Add("</tr>")
+30:   fs.Add("<br><Table width='600' border='5' frame='box'><tr>")
+40:   fs.Add(hs.FormatCell("Query Devices", "TABLEHEADER", "3", "Center"))
+50:   fs.Add("</tr>")
 60:   tl = "TABLEROWODD"
-70:   f3.Add(hs.FormatCell("<input type='Submit' name='BSCQuery' value='Report Status of All Devices via XapBSC Schema'>" _
+70:   fs.Add(hs.FormatCell("<input type='Submit' name='BSCQuery' value='Report Status of All Devices via XapBSC Schema'>" _
                           , tl, "3", "Center"))
 
-80:   f3.Add("</tr>")
-90:   f3.Add("</table>")
-100:  f3 = Nothing
+80:   fs.Add("</tr>")
+90:   fs.Add("</table>")
 
     Catch ex As Exception
 120:  hsWritelogEx("xapmcsTemp0x", "AddxAP", ex.Message)
@@ -740,7 +713,7 @@ Module StatusASP
       Dim sV As String
       Dim sR As String
       Dim sA As String
-      Dim sX As String
+      Dim sHeader As String
       Dim sF As String
       Dim sClick As String
       Dim sCommand As String
@@ -748,11 +721,10 @@ Module StatusASP
       Dim sName As String
       Dim sCal As String
       Dim sType As String
-      Dim oOS As DataTable
 
       Dim i As Short
 20:   ClientRequest = True
-600:  sX = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & _
+600:  sHeader = oRequest.Form("A") & oRequest.Form("R") & oRequest.Form("P") & oRequest.Form("Status") & oRequest.Form("ID") & _
           oRequest.Form("Serial") & oRequest.Form("Name") & oRequest.Form("Type") & oRequest.Form("Cal") & oRequest.Form("Poll") & _
           oRequest.Form("Rev") & oRequest.Form("Changed") & oRequest.Form("Control")
 
@@ -767,7 +739,6 @@ Module StatusASP
 70:     hs.ClearIniSection("Devices_ReversePolarity", "xapmcsTemp0x.ini")
 
 80:     i = 0
-90:     oOS = oRS
 130:    If oRS.Rows.Count > 0 Then
           oDataView = oRS.DefaultView
           oDataView.RowFilter = ("")
@@ -780,11 +751,11 @@ Module StatusASP
 170:        sCal = oRequest.Form("Cal" & sV)
 180:        sType = oRequest.Form("Type" & sV)
 811:        If oRequest.Form("Ignore" & sV) <> "" Then
-821:          sA = CStr(0)
+821:          sA = "0"
 831:        ElseIf oRequest.Form("Reject" & sV) <> "" Then
-840:          sA = CStr(2)
+840:          sA = "2"
 851:        Else
-861:          sA = CStr(1)
+861:          sA = "1"
 871:        End If
 
 200:        sR = oRequest.Form("Reverse" & sV)
@@ -793,7 +764,7 @@ Module StatusASP
               sName = oSortedRow.Item("Name").ToString
               sCal = oSortedRow.Item("Calibration").ToString
               sType = oSortedRow.Item("Type").ToString
-              sA = CStr(2)
+              sA = "2"
               sR = IIf(oSortedRow.Item("Reverse"), "1", "")
               i -= 1
             End If
@@ -817,7 +788,6 @@ Module StatusASP
 
 
 360:
-370:    oOS = Nothing
 
 380:    For i = 0 To UBound(xAPGlobal.gArrIniKey)
 390:      hs.SaveINISetting("Temp0x", xAPGlobal.gArrIniKey(i), """" & oRequest.Form(xAPGlobal.gArrIniKey(i)) & """" _
@@ -839,21 +809,21 @@ Module StatusASP
 
 1660:   xAPGlobal.BSCQuery(">:>")
 
-      ElseIf sX <> "" Then
-610:    If sX <> "" Then
+      ElseIf sHeader <> "" Then
+610:    If sHeader <> "" Then
 
-620:      If sX = "A" Or sX = "R" Then
+620:      If sHeader = "A" Or sHeader = "R" Then
 630:        sSort = ("ACCEPT")
-640:      ElseIf sX = "P" Then
+640:      ElseIf sHeader = "P" Then
 650:        sSort = ("PRESENT")
-660:      ElseIf sX = "Cal" Then
+660:      ElseIf sHeader = "Cal" Then
 670:        sSort = ("CALIBRATION")
-680:      ElseIf sX = "Poll ms" Then
+680:      ElseIf sHeader = "Poll ms" Then
 690:        sSort = ("POLL")
-700:      ElseIf sX = "Rev" Then
+700:      ElseIf sHeader = "Rev" Then
 710:        sSort = ("REVERSE")
 720:      Else
-730:        sSort = (sX)
+730:        sSort = (sHeader)
 740:      End If
 
 750:      If sSort = pSort Then
@@ -925,15 +895,15 @@ Module StatusASP
   End Function
 
   Public Function LocalLinks() As String
-    Dim gLinks As New System.Text.StringBuilder
-    With gLinks
+    Dim oLinks As New System.Text.StringBuilder
+    With oLinks
       .Append("<center>")
       .Append("<a href=""/stat"" target=""_top"">OneWire</a> |")
       .Append("<a href=""/comm"" target=""_top"">Communications</a> |")
       .Append("<a href=""/mess"" target=""_top"">Messages</a> |")
       LocalLinks = .ToString
     End With
-    gLinks = Nothing
+    oLinks = Nothing
   End Function
 
 #End Region

@@ -58,9 +58,7 @@ Module xAPGlobal
 		Dim sHex As String = ""
 		Dim sSensorSerial As String = ""
 		Try
-			Dim deSensor As Sensor = SensorDictionary(sSensorKey)
-			Dim oSensor As Sensor
-			oSensor = deSensor
+			Dim oSensor As Sensor = SensorDictionary(sSensorKey)
 			sSensorSerial = oSensor.SerialNumber
 
 
@@ -70,7 +68,7 @@ Module xAPGlobal
 			If (iIndex + iChannel) < 1 Then
 				sHex = "FFFE"
 			Else
-				sHex = ToLongHex(CShort(oSensor.UIDindex + iChannel))
+				sHex = ToLongHex(oSensor.UIDindex + iChannel)
 			End If
 			oSensor.LastChange(iChannel) = Now
 			sReading = oSensor.Value(iChannel)
@@ -79,7 +77,7 @@ Module xAPGlobal
 			' Keys longer than 17 characters carry a sub-address after the 17th character, and it
 			' takes precedence over sChannel.
 			If sSensorKey.Length > 17 Then
-				sRef = "." & sSensorKey.Substring(17).ToString
+				sRef = "." & sSensorKey.Substring(17)
 			ElseIf Not IsNothing(sChannel) Then
 				If sChannel <> "" Then
 					sRef = "." & sChannel
@@ -120,7 +118,7 @@ Module xAPGlobal
                     End If
 					' The source is "xapmcsTemp0x_", the channel name, the serial, then the type
 					' name with its spaces removed, plus any sub-address, joined by dots.
-					hs.SendXap("", "xAPBSC.event", s, IncludeContent(deSensor, iChannel, False), "xapmcsTemp0x_" & oSensor(iChannel) & "." & oSensor.SerialNumber & "." & Replace(sAction, " ", "") & sRef, uID(sHex))
+					hs.SendXap("", "xAPBSC.event", s, IncludeContent(oSensor, iChannel, False), "xapmcsTemp0x_" & oSensor(iChannel) & "." & oSensor.SerialNumber & "." & Replace(sAction, " ", "") & sRef, uID(sHex))
                 End If
             End If
             oSensor = Nothing
@@ -151,14 +149,12 @@ Module xAPGlobal
 		Dim sHex As String = ""
 		Dim iType As Short
 		Try
-            Dim deSensor As Sensor = SensorDictionary(sSensorKey)
-            Dim oSensor As Sensor
-            oSensor = deSensor
+            Dim oSensor As Sensor = SensorDictionary(sSensorKey)
 
 			If (iIndex + iChannel) < 1 Then
 				sHex = "FFFE"
 			Else
-				sHex = ToLongHex(CShort(oSensor.UIDindex + iChannel))
+				sHex = ToLongHex(oSensor.UIDindex + iChannel)
 			End If
 			oSensor.LastChange(iChannel) = Now
 			iType = oSensor.FunctionType(iChannel)
@@ -171,7 +167,7 @@ Module xAPGlobal
 			oSensor.isOn(iChannel) = (sReading = "1")
 			Dim sRef As String = ""
 			If sSensorKey.Length > 17 Then
-				sRef = "." & sSensorKey.Substring(17).ToString
+				sRef = "." & sSensorKey.Substring(17)
 			ElseIf Not IsNothing(sChannel) Then
 				If sChannel <> "" Then
 					sRef = "." & sChannel
@@ -187,7 +183,7 @@ Module xAPGlobal
 
 			Dim sPort As String = oSensor.port
 			If sPort <> "" And oSensor.Ignore(iChannel) = 0S Then
-                hs.SendXap("", "xAPBSC.event", s, IncludeContent(deSensor, iChannel, False), "xapmcsTemp0x_" & oSensor(iChannel) & "." & oSensor.SerialNumber & "." & Replace(DeviceTypeName(iType), " ", "") & sRef, uID(sHex))
+                hs.SendXap("", "xAPBSC.event", s, IncludeContent(oSensor, iChannel, False), "xapmcsTemp0x_" & oSensor(iChannel) & "." & oSensor.SerialNumber & "." & Replace(DeviceTypeName(iType), " ", "") & sRef, uID(sHex))
                 ' The reading is written to the ini file only when an event is sent, and it is
                 ' flushed at once.
                 hs.SaveINISetting("Devices_Value", sSensorKey, sReading, "xapmcsTemp0x.ini")
@@ -302,7 +298,7 @@ Module xAPGlobal
                             ' characters 15 and 16 are not 29, 1F or 12.
                             If iSensorChannel <> 0 OrElse Not (s1 <> "29" And s1 <> "1F" And s1 <> "12") Then
                                 If kvp.Key.Length > 17 Then
-                                    sRef = "." & kvp.Key.Substring(17).ToString
+                                    sRef = "." & kvp.Key.Substring(17)
                                 Else
                                     sRef = "." & iSensorChannel
                                 End If
@@ -321,7 +317,7 @@ Module xAPGlobal
 
                             Dim sPort As String = xSensor.port
                             If sPort <> "" And xSensor.Ignore(iSensorChannel) = 0S Then
-                                hs.SendXap("", "xAPBSC.info", s, IncludeContent(kvp.Value, iSensorChannel, True), "xapmcsTemp0x_" & xSensor(iSensorChannel) & "." & xSensor.SerialNumber & "." & Replace(DeviceTypeName(iType), " ", "") & sRef, uID(ToLongHex(CShort(xSensor.UIDindex + iSensorChannel))))
+                                hs.SendXap("", "xAPBSC.info", s, IncludeContent(kvp.Value, iSensorChannel, True), "xapmcsTemp0x_" & xSensor(iSensorChannel) & "." & xSensor.SerialNumber & "." & Replace(DeviceTypeName(iType), " ", "") & sRef, uID(ToLongHex(xSensor.UIDindex + iSensorChannel)))
                             End If
                         End If
                     End If
@@ -345,8 +341,6 @@ Module xAPGlobal
                 sOnOff = "OFF"
             End If
 
-            Dim bBinary As Boolean = (oSensor.FunctionType(iChannel) = 12) Or (oSensor.FunctionType(iChannel) = 11)
-            Dim txValue As String = oSensor.Value(iChannel)
             ' The block is a list of name/value pairs, with ChrW(1) between a name and its value
             ' and vbNullChar between pairs.
             With xTalkString

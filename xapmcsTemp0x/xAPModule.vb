@@ -8,8 +8,6 @@ Imports Microsoft.VisualBasic
 Module xAPModule
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
     Public Const MAX_CHANNEL As Short = 1
     ''' <summary>
     ''' Only messages aimed at this plug-in's source or at "Unknown" get past the first check. Any
@@ -21,47 +19,45 @@ Module xAPModule
         Dim iRet As Integer
         Dim sMessage As String
         Try
-            Dim xMsg As XapMessage
-20:         xMsg = oXapMessage
 50:         sClass = ""
 60:         sCommand = ""
-70:         If (xMsg.CompareTarget(Common.PLUGIN_XAP_SOURCE) Or xMsg.CompareTarget("Unknown")) = False Then
+70:         If (oXapMessage.CompareTarget(Common.PLUGIN_XAP_SOURCE) Or oXapMessage.CompareTarget("Unknown")) = False Then
 80:             Exit Sub
             End If
 
             'check for bsc query and send output configs
-100:        If xMsg.CompareClass("xAPBSC.query") Then
-110:            If xMsg.CompareTarget(Common.PLUGIN_XAP_SOURCE) Then
-120:                xAPGlobal.BSCQuery(xMsg.MsgTarget)
+100:        If oXapMessage.CompareClass("xAPBSC.query") Then
+110:            If oXapMessage.CompareTarget(Common.PLUGIN_XAP_SOURCE) Then
+120:                xAPGlobal.BSCQuery(oXapMessage.MsgTarget)
                 End If
 
                 'check for command 
-            ElseIf xMsg.CompareClass("xAPBSC.cmd") Then
-150:            If xMsg.CompareTarget(Common.PLUGIN_XAP_SOURCE) Then
+            ElseIf oXapMessage.CompareClass("xAPBSC.cmd") Then
+150:            If oXapMessage.CompareTarget(Common.PLUGIN_XAP_SOURCE) Then
                     Dim bscValue As String
 160:                bscValue = ""
                     ' Blocks output.state.1 and output.state.2 are applied in order, and the first
                     ' missing ID ends the loop.
                     Dim bscCtr As Short
 170:                For bscCtr = 1 To 2
-180:                    bscValue = xMsg.GetItem("output.state." & bscCtr, "ID")
+180:                    bscValue = oXapMessage.GetItem("output.state." & bscCtr, "ID")
 190:                    If bscValue = "Unknown" Then
 200:                        Exit For
                         End If
-220:                    xAPGlobal.BSCCmd(xMsg.MsgTarget, bscValue, xMsg.GetItem("output.state." & bscCtr, "State"))
+220:                    xAPGlobal.BSCCmd(oXapMessage.MsgTarget, bscValue, oXapMessage.GetItem("output.state." & bscCtr, "State"))
                     Next
 
                     ' Also reached when output.state.1 was present but output.state.2 was not, so
                     ' an unnumbered block is still tried.
                     If bscValue = "Unknown" Then
-                        bscValue = xMsg.GetItem("output.state", "ID")
+                        bscValue = oXapMessage.GetItem("output.state", "ID")
                         If bscValue <> "Unknown" Then
-                            xAPGlobal.BSCCmd(xMsg.MsgTarget, bscValue, xMsg.GetItem("output.state", "State"))
+                            xAPGlobal.BSCCmd(oXapMessage.MsgTarget, bscValue, oXapMessage.GetItem("output.state", "State"))
                         End If
                     End If
                 End If
-            ElseIf xMsg.CompareClass("Temp0x.cmd") Then
-                sMessage = xMsg.GetItem("output.command", "Command")
+            ElseIf oXapMessage.CompareClass("Temp0x.cmd") Then
+                sMessage = oXapMessage.GetItem("output.command", "Command")
 
                 ' An empty or missing command ("Unknown") sends nothing to the device.
                 If sMessage <> "" And sMessage <> "Unknown" Then
@@ -78,8 +74,6 @@ Module xAPModule
 470:            End If
             End If
 
-            'remember to clean up
-480:        xMsg = Nothing
         Catch ex As Exception
 510:        Common.hsWritelogEx("xapmcsTemp0x", "Readmessage", ex.Message)
         End Try

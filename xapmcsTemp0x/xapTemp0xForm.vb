@@ -34,7 +34,7 @@ Friend Class xapTemp0xForm
             gHomeseerPath = hs.GetAppPath()
 
             'moved here from xAPGlobal.ReadSettings, which is called once per sent xAP message
-            Common.SetIniValue("UID", "FF.0007")
+            Common.SetIniValue("UID", PLUGIN_XAP_UID)
             hs.Startup(Me)
             hs.ActivateTray("Initializing")
 
@@ -71,9 +71,9 @@ Friend Class xapTemp0xForm
             Case "instance" 'xap instance - if plugin supports multiple instances
                 GetProperty = ""
             Case "xapuid"
-                GetProperty = Replace(hs.GetIniSetting("Temp0x", "UID", "FF.0007", "xapmcsTemp0x.ini"), Chr(34), "")
+                GetProperty = Replace(hs.GetIniSetting("Temp0x", "UID", PLUGIN_XAP_UID, "xapmcsTemp0x.ini"), Chr(34), "")
             Case "httpport"
-                GetProperty = Replace(hs.GetIniSetting("Temp0x", "HTTPPort", "8015", "xapmcsTemp0x.ini"), Chr(34), "")
+                GetProperty = Replace(hs.GetIniSetting("Temp0x", "HTTPPort", PLUGIN_HTTP_PORT, "xapmcsTemp0x.ini"), Chr(34), "")
             Case "headerlinks"
                 GetProperty = Replace(hs.GetIniSetting("Temp0x", "HeaderLinks", "xapmcsTemp0x\Links.htm", "xapmcsTemp0x.ini"), Chr(34), "")
             Case "debug"
