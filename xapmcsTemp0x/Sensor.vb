@@ -45,14 +45,14 @@ Friend Class Sensor
 		iOutputIndex = 0
 		iDisIndex = 0
 
-        For xadd As Integer = 0 To 1
-            iFunctionType(xadd) = -1
-            nCalibration(xadd) = 0
-            bReversePolarity(xadd) = False
-            sValue(xadd) = "0"
-            bIsOn(xadd) = False
-            iIgnore(xadd) = 1
-        Next xadd
+        For iChannel As Integer = 0 To 1
+            iFunctionType(iChannel) = -1
+            nCalibration(iChannel) = 0
+            bReversePolarity(iChannel) = False
+            sValue(iChannel) = "0"
+            bIsOn(iChannel) = False
+            iIgnore(iChannel) = 1
+        Next iChannel
 
     End Sub
 	Public Property SerialNumber() As String

@@ -281,22 +281,22 @@ Module xAPGlobal
                         sQuery(0) = LCase("xapmcsTemp0x_" & xSensor(iSensorChannel))
                         sQuery(2) = LCase(DeviceTypeName(iType))
                         sQuery(3) = LCase(iSensorChannel)
-                        Dim iMatch As Boolean = True
+                        Dim bMatch As Boolean = True
                         Dim i As Short
                         For i = 0 To 3
                             If sMask(i) <> "*" And sQuery(i) <> sMask(i) Then
-                                iMatch = False
+                                bMatch = False
                                 Exit For
                             End If
                         Next
-                        If iMatch Then
+                        If bMatch Then
                             ' Characters 15 and 16 of the serial pick the families whose channel 0
                             ' also carries a sub-address.
-                            Dim s1 As String = UCase(Mid(sQuery(1), 15, 2))
+                            Dim sFamily As String = UCase(Mid(sQuery(1), 15, 2))
                             Dim sRef As String
                             ' Adds a sub-address unless this is channel 0 of a serial whose
                             ' characters 15 and 16 are not 29, 1F or 12.
-                            If iSensorChannel <> 0 OrElse Not (s1 <> "29" And s1 <> "1F" And s1 <> "12") Then
+                            If iSensorChannel <> 0 OrElse Not (sFamily <> "29" And sFamily <> "1F" And sFamily <> "12") Then
                                 If kvp.Key.Length > 17 Then
                                     sRef = "." & kvp.Key.Substring(17)
                                 Else
@@ -332,7 +332,7 @@ Module xAPGlobal
     Public Function IncludeContent(ByRef oSensor As Sensor, ByRef iChannel As Short, Optional ByRef bQuery As Boolean = False) As String
         Try
             Dim xTalkString As New FastString
-            Dim sType As Short
+            Dim iType As Short
             Dim sOnOff As String
 
             If oSensor.isOn(iChannel) Then
@@ -377,8 +377,8 @@ Module xAPGlobal
                 Else
                     'text
                     .Add("Text") : .Add(ChrW(1))
-                    sType = oSensor.FunctionType(iChannel)
-                    If sType >= 0 And sType <> 28 Then
+                    iType = oSensor.FunctionType(iChannel)
+                    If iType >= 0 And iType <> 28 Then
                         ' Any non-negative type except 28 goes through CDbl. A non-numeric value
                         ' throws here, and the catch then returns an empty string for the whole
                         ' block.

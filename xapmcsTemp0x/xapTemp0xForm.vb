@@ -137,21 +137,21 @@ Friend Class xapTemp0xForm
 
     'Don't return an empty (non-)string
     Public Function SendPage(ByVal oRequest As Request, ByRef sPage As String) As String
-        Dim b1 As String = ""
+        Dim sPageText As String = ""
         ' Only the first five characters pick the page, so "\stat?x=1" shows the status page.
         ' sPage must be at least five characters long or Substring throws. "\tray", "\help" and
-        ' unmatched pages return the empty b1.
+        ' unmatched pages return the empty sPageText.
         Select Case sPage.Substring(0, 5)
             Case "\stat"
-                b1 = StatusASP.StatusPage(oRequest)
+                sPageText = StatusASP.StatusPage(oRequest)
             Case "\tray"
             Case "\comm"
-                b1 = MessageASP.CommPage(oRequest)
+                sPageText = MessageASP.CommPage(oRequest)
             Case "\mess"
-                b1 = MessageASP.MessagePage(oRequest)
+                sPageText = MessageASP.MessagePage(oRequest)
             Case "\help"
         End Select
-        Return b1
+        Return sPageText
 
     End Function
 
