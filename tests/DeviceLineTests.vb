@@ -120,6 +120,11 @@ Public Class DeviceLineTests
             Assert.Equal("68", Settle("000000000000A110", "68"))
             Assert.True(WaitFor(Function() P.Hub.Messages("xAPBSC.info").Count > iInfo))
             Assert.Equal("45", Settle("Humidity05_00001H", "45"))
+            ' A master-list record (direction, speed, gust, rain) carries no serial either; no rain
+            ' leaves the rain history that all rain sensors share alone.
+            P.Device.Send("===== NNE, 5mph, 12mph, 0.00in", ">")
+            Assert.Equal("22", Settle("Master05_0000001D", "22"))
+            Assert.Equal("5", Settle("Master05_0000001S", "5"))
         Finally
             P.Device.Send("")
             Common.Temp05Version5 = True

@@ -1308,6 +1308,7 @@ Module CommPort
 1190:       End If
 
 1200:       If Left(data, 5) = "=====" Then ' RG Master List mode
+                v2 = "Master05_0000001" ' no serial: a fixed key, like the relays', for the master list
 1210:           v = Mid$(data, 6)
 1220:           If InStr(v, ",") <> 0 Then
 1230:               sItem = Trim(hs.StringItem(v, 1, ",")) ' Wind direction
